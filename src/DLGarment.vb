@@ -80,7 +80,7 @@ Public Class DLGarment
         Try
 
             Dim lsExePath As String = System.Reflection.Assembly.GetExecutingAssembly().Location
-            Dim liPos As Integer = lsExePath.LastIndexOf("\")
+            Dim liPos As Integer = lsExePath.LastIndexOf(Path.DirectorySeparatorChar)
             Dim lsPath As String = lsExePath.Substring(0, liPos)
 
             m_sUnPackXSLName = lsPath & "\UnPack.xsl"

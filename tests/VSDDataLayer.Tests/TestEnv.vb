@@ -1,0 +1,57 @@
+Imports System.IO
+Imports System.Xml
+Imports VSDCommon
+Imports Xunit
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+' The settings file beside the data layer's DLL, pointed at a new temporary folder for
+' garment files and logs; and reading the replies as a caller does.
+Public Module TestEnv
+
+    Public ReadOnly RootDir As String = SetUp()
+
+    Public ReadOnly Property IniFile() As String
+        Get
+            Return Path.Combine(Path.GetDirectoryName(GetType(VSDDataLayer.DLGarment).Assembly.Location), "VSDDLIni.bwx")
+        End Get
+    End Property
+
+    Private Function SetUp() As String
+        Dim lsDir As String = Path.Combine(Path.GetTempPath(), "vsdd-tests-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(lsDir)
+        SetIni("Files", "RootDir", lsDir)
+        SetIni("Files", "LogDir", lsDir)
+        Return lsDir
+    End Function
+
+    Public Sub SetIni(ByVal asSection As String, ByVal asKey As String, ByVal asValue As String)
+        Dim loGen As New Gen
+        Assert.Equal("", loGen.OpenIniFile(IniFile))
+        Assert.Equal("", loGen.SetIniStrValue(asSection, asKey, asValue))
+        Assert.Equal("", loGen.SaveIniFile())
+        loGen.CloseIniFile()
+    End Sub
+
+    Public Function NewDL() As VSDDataLayer.DLGarment
+        If RootDir Is Nothing Then
+            Throw New InvalidOperationException()
+        End If
+        Return New VSDDataLayer.DLGarment()
+    End Function
+
+    ' The value V of the Atr named asName in the section asSection
+    Public Function Val(ByVal asXml As String, ByVal asName As String, Optional ByVal asSection As String = "RetVal") As String
+        Dim loDoc As New XmlDocument
+        loDoc.LoadXml(asXml)
+        Dim loAtr As XmlElement = CType(loDoc.SelectSingleNode("/BW_XML/Obj[@N='" & asSection & "']/Atr[@N='" & asName & "']"), XmlElement)
+        Return If(loAtr Is Nothing, Nothing, loAtr.GetAttribute("V"))
+    End Function
+
+    Public Function Unzip(ByVal abData As Byte()) As String
+        Dim lsText As String = Nothing
+        Assert.Equal("OK", VSDShared.Unzip(abData, lsText, VSDShared.EncodingVals.ANSI))
+        Return lsText
+    End Function
+
+End Module
