@@ -40,11 +40,22 @@ Public Module TestEnv
         Return New VSDDataLayer.DLGarment()
     End Function
 
-    ' The value V of the Atr named asName in the section asSection
+    Private m_bDBReady As Boolean
+
+    ' The data layer on the stand-in's database, set up once by InitDBAndSrv (catalog 1)
+    Public Function NewDB() As VSDDataLayer.DLGarment
+        If Not m_bDBReady Then
+            Assert.Equal("O", Val(NewDL().InitDBAndSrv(1, "Catalogue"), "Sts"))
+            m_bDBReady = True
+        End If
+        Return NewDL()
+    End Function
+
+    ' The value V of the Atr named asName in the section or object asSection
     Public Function Val(ByVal asXml As String, ByVal asName As String, Optional ByVal asSection As String = "RetVal") As String
         Dim loDoc As New XmlDocument
         loDoc.LoadXml(asXml)
-        Dim loAtr As XmlElement = CType(loDoc.SelectSingleNode("/BW_XML/Obj[@N='" & asSection & "']/Atr[@N='" & asName & "']"), XmlElement)
+        Dim loAtr As XmlElement = CType(loDoc.SelectSingleNode("//Obj[@N='" & asSection & "']/Atr[@N='" & asName & "']"), XmlElement)
         Return If(loAtr Is Nothing, Nothing, loAtr.GetAttribute("V"))
     End Function
 
