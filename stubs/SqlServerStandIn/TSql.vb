@@ -386,7 +386,7 @@ Friend Module TSql
         Next
         Dim loDoc As Object() = {NpgsqlDbType.Text, aoDocs(liDoc)}
         st.Params.Add(loDoc)
-        Return "XMLTABLE(" & lsRowPath & " PASSING $" & st.Params.Count & "::xml COLUMNS " & sb.ToString() & ") AS vsd_openxml"
+        Return "XMLTABLE(" & lsRowPath & " PASSING ($" & st.Params.Count & "::xml) COLUMNS " & sb.ToString() & ") AS vsd_openxml"
     End Function
 
 End Module

@@ -60,11 +60,7 @@ Public Class DBSetUpTests
 
     <Fact>
     Public Sub GetErrorsMsgReadsTheServersErrors()
-        Dim loGen As New Gen
-        loGen.OpenIniFile(IniFile)
-        Dim lsConn As String = "Data Source=" & loGen.GetIniStrValue("DataBase", "Server") & ";Initial Catalog=" & loGen.GetIniStrValue("DataBase", "DB") &
-            ";User=" & loGen.GetIniStrValue("DataBase", "User") & ";Password=" & loGen.GetIniStrValue_Enc("DataBase", "Pass")
-        Using loCn As New SqlConnection(lsConn)
+        Using loCn As New SqlConnection(ConnStr())
             loCn.Open()
             Dim loCmd As New SqlCommand("SELECT 1 FROM USERS;" & vbLf & "SELECT NO_SUCH_COLUMN FROM USERS", loCn)
             Dim loErr As SqlException = Assert.Throws(Of SqlException)(Sub() loCmd.ExecuteNonQuery())

@@ -1,3 +1,4 @@
+Imports System.Data.SqlClient
 Imports System.IO
 Imports System.Xml
 Imports VSDCommon
@@ -57,6 +58,30 @@ Public Module TestEnv
         loDoc.LoadXml(asXml)
         Dim loAtr As XmlElement = CType(loDoc.SelectSingleNode("//Obj[@N='" & asSection & "']/Atr[@N='" & asName & "']"), XmlElement)
         Return If(loAtr Is Nothing, Nothing, loAtr.GetAttribute("V"))
+    End Function
+
+    ' The stand-in's database, as the settings file names it
+    Public Function ConnStr() As String
+        Dim loGen As New Gen
+        loGen.OpenIniFile(IniFile)
+        Return "Data Source=" & loGen.GetIniStrValue("DataBase", "Server") & ";Initial Catalog=" & loGen.GetIniStrValue("DataBase", "DB") &
+            ";User=" & loGen.GetIniStrValue("DataBase", "User") & ";Password=" & loGen.GetIniStrValue_Enc("DataBase", "Pass")
+    End Function
+
+    ' The first value of a statement run on the database; its values are @p0, @p1, ...
+    Public Function Scalar(ByVal asSql As String, ParamArray aoValues() As Object) As Object
+        Using loCn As New SqlConnection(ConnStr())
+            loCn.Open()
+            Dim loCmd As New SqlCommand(asSql, loCn)
+            For i As Integer = 0 To aoValues.Length - 1
+                loCmd.Parameters.AddWithValue("@p" & i, aoValues(i))
+            Next
+            Return loCmd.ExecuteScalar()
+        End Using
+    End Function
+
+    Public Function Zip(ByVal asText As String) As Byte()
+        Return VSDShared.Zip(asText, New Gen)
     End Function
 
     Public Function Unzip(ByVal abData As Byte()) As String
