@@ -220,7 +220,8 @@ Friend Module TSql
                     st.Kind = "NOOP"
                     If w(3).IsWord("OFF") Then
                         st.Kind = "RESEED"
-                        st.Sql = "SELECT vsd_reseed('" & w(2).Text & "')"
+                        st.Params.Add(New Object() {NpgsqlDbType.Text, w(2).Text})
+                        st.Sql = "SELECT vsd_reseed($1)"
                     End If
                     Return st
                 End If
@@ -281,7 +282,8 @@ Friend Module TSql
             ElseIf t.Kind = TokKind.Var Then
                 Dim lsName As String = t.Text.ToLowerInvariant()
                 If aoVars.ContainsKey(lsName) Then
-                    sb.Append(If(aoVars(lsName) Is Nothing, "NULL", CStr(aoVars(lsName))))
+                    st.Params.Add(New Object() {NpgsqlDbType.Integer, aoVars(lsName)})
+                    sb.Append("$" & st.Params.Count)
                 ElseIf aoParams.ContainsKey(lsName) Then
                     sb.Append(ParamRef(st, lsName, aoParams(lsName)))
                 Else
