@@ -218,19 +218,19 @@ Friend Class TdsSession
         Dim liType As Integer = ab(aiPos)
         aiPos += 1
         Select Case liType
-            Case &H26, &H68
-                aiPos += 1
-                Dim liLen As Integer = ab(aiPos)
-                aiPos += 1 + liLen
+            Case &H26
+                Dim liMax As Integer = ab(aiPos)
+                Dim liLen As Integer = ab(aiPos + 1)
+                aiPos += 2 + liLen
                 Select Case liLen
-                    Case 0 : Return New Object() {If(liType = &H26, NpgsqlDbType.Integer, NpgsqlDbType.Boolean), Nothing}
-                    Case 1 : Return New Object() {If(liType = &H26, NpgsqlDbType.Smallint, NpgsqlDbType.Boolean), If(liType = &H26, CObj(CShort(ab(aiPos - 1))), CObj(ab(aiPos - 1) <> 0))}
+                    Case 0 : Return New Object() {If(liMax = 2, NpgsqlDbType.Smallint, NpgsqlDbType.Integer), Nothing}
+                    Case 1 : Return New Object() {NpgsqlDbType.Smallint, CShort(ab(aiPos - 1))}
                     Case 2 : Return New Object() {NpgsqlDbType.Smallint, BitConverter.ToInt16(ab, aiPos - 2)}
                     Case 4 : Return New Object() {NpgsqlDbType.Integer, BitConverter.ToInt32(ab, aiPos - 4)}
                     Case Else : Return New Object() {NpgsqlDbType.Bigint, BitConverter.ToInt64(ab, aiPos - 8)}
                 End Select
-            Case &HA7, &HAF, &HE7, &HEF
-                Dim lbUnicode As Boolean = liType = &HE7 OrElse liType = &HEF
+            Case &HA7, &HAF, &HE7
+                Dim lbUnicode As Boolean = liType = &HE7
                 Dim liMax As Integer = BitConverter.ToUInt16(ab, aiPos)
                 aiPos += 2 + 5
                 Dim abText As Byte()
@@ -248,7 +248,7 @@ Friend Class TdsSession
                     End If
                 End If
                 Return New Object() {NpgsqlDbType.Varchar, DecodeText(abText, lbUnicode)}
-            Case &H23, &H63
+            Case &H63
                 aiPos += 4 + 5
                 Dim liLen As Integer = BitConverter.ToInt32(ab, aiPos)
                 aiPos += 4
@@ -258,7 +258,7 @@ Friend Class TdsSession
                     Array.Copy(ab, aiPos, abText, 0, liLen)
                     aiPos += liLen
                 End If
-                Return New Object() {NpgsqlDbType.Varchar, DecodeText(abText, liType = &H63)}
+                Return New Object() {NpgsqlDbType.Varchar, DecodeText(abText, True)}
             Case Else
                 Throw New NotSupportedException("parameter type 0x" & liType.ToString("X2"))
         End Select

@@ -125,10 +125,6 @@ Friend Class TdsWriter
                     U8(&H26) : U8(4)
                 Case TypeCode.Int16
                     U8(&H26) : U8(2)
-                Case TypeCode.Double, TypeCode.Single, TypeCode.Decimal
-                    U8(&H6D) : U8(8)
-                Case TypeCode.Boolean
-                    U8(&H68) : U8(1)
                 Case TypeCode.DateTime
                     U8(&H6F) : U8(8)
                 Case Else
@@ -155,10 +151,6 @@ Friend Class TdsWriter
                         If lbNull Then U8(0) Else U8(4) : I32(CInt(loVal))
                     Case TypeCode.Int16
                         If lbNull Then U8(0) Else U8(2) : U16(CShort(loVal))
-                    Case TypeCode.Double, TypeCode.Single, TypeCode.Decimal
-                        If lbNull Then U8(0) Else U8(8) : Bytes(BitConverter.GetBytes(CDbl(loVal)))
-                    Case TypeCode.Boolean
-                        If lbNull Then U8(0) Else U8(1) : U8(If(CBool(loVal), 1, 0))
                     Case TypeCode.DateTime
                         If lbNull Then
                             U8(0)
