@@ -12,6 +12,7 @@ Friend Module StandIn
 
     Private ReadOnly m_oSettings As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
     Private ReadOnly m_oLock As New Object
+    Private ReadOnly m_oKnownDBs As New HashSet(Of String)
 
     Public Function Setting(ByVal asKey As String) As String
         Return m_oSettings(asKey)
@@ -47,17 +48,21 @@ Friend Module StandIn
     End Function
 
     ' The PostgreSQL connection string of a database, created with the script when it is not there
+    ' (looked up once; the databases already seen are remembered)
     Public Function Database(ByVal asDB As String) As String
+        Dim lsName As String = asDB.ToLowerInvariant()
         SyncLock m_oLock
+            If m_oKnownDBs.Contains(lsName) Then Return PgConnStr(asDB)
             Using loPg As New NpgsqlConnection(PgConnStr("postgres"))
                 loPg.Open()
                 Using loCmd As New NpgsqlCommand("SELECT 1 FROM pg_database WHERE datname = $1", loPg)
-                    loCmd.Parameters.Add(New NpgsqlParameter With {.Value = asDB.ToLowerInvariant()})
+                    loCmd.Parameters.Add(New NpgsqlParameter With {.Value = lsName})
                     If loCmd.ExecuteScalar() Is Nothing Then
                         CreateDatabase(asDB, False)
                     End If
                 End Using
             End Using
+            m_oKnownDBs.Add(lsName)
         End SyncLock
         Return PgConnStr(asDB)
     End Function

@@ -145,13 +145,14 @@ Friend Class TdsSession
         w.LoginAck()
         w.EnvChange(1, lsDB, "master")
         w.EnvChangeBytes(7, TdsWriter.Collation, New Byte() {})
-        If liPacketSize >= 512 AndAlso liPacketSize <= 32767 Then
+        Dim lbNewSize As Boolean = liPacketSize >= 512 AndAlso liPacketSize <= 32767
+        If lbNewSize Then
             w.EnvChange(4, CStr(liPacketSize), CStr(m_iPacketSize))
         End If
         w.Done(TdsWriter.TOKEN_DONE, 0, 0, 0)
         Send(w)
         w.Buf.SetLength(0)
-        If liPacketSize >= 512 AndAlso liPacketSize <= 32767 Then m_iPacketSize = liPacketSize
+        If lbNewSize Then m_iPacketSize = liPacketSize
         Return True
     End Function
 

@@ -52,9 +52,13 @@ Public Class GarmentTests
         Return CInt(Val(NewDB().GetNewGarmentID(0, PC, PROC), "IDinDB"))
     End Function
 
+    Private Function NewCategory() As Integer
+        Return CInt(Val(NewDB().AddCategory(0, 1, -1, "cat" & Guid.NewGuid().ToString("N").Substring(0, 8), ""), "CatID"))
+    End Function
+
     ' A garment saved under a new category of its own, still locked by user 0 on PC1 when abKeepLock
     Private Function SavedGarment(ByVal asName As String, ByRef aiCategory As Integer, Optional ByVal abKeepLock As Boolean = False) As Integer
-        aiCategory = CInt(Val(NewDB().AddCategory(0, 1, -1, "cat" & Guid.NewGuid().ToString("N").Substring(0, 8), ""), "CatID"))
+        aiCategory = NewCategory()
         Dim liID As Integer = NewID()
         Assert.Equal("O", Val(NewDB().CheckLockStsAndSetAction(0, liID, PC, PROC), "Sts"))
         Assert.Equal("O", Val(NewDB().SaveNewGarment(0, PC, PROC, liID, aiCategory, Zip(GarmentXml(asName)), Not abKeepLock), "Sts"))
@@ -109,7 +113,7 @@ Public Class GarmentTests
 
     <Fact>
     Public Sub SaveNewThenSaveAndLoadFromTheDB()
-        Dim liCat As Integer = CInt(Val(NewDB().AddCategory(0, 1, -1, "cat" & Guid.NewGuid().ToString("N").Substring(0, 8), ""), "CatID"))
+        Dim liCat As Integer = NewCategory()
         Dim liID As Integer = NewID()
         Dim lsGarment As String = Nothing
 
