@@ -2,9 +2,7 @@
 # Installs what is missing (Mono from Debian's packages), builds, and runs the tests under Mono.
 set -euo pipefail
 cd "$(dirname "$0")"
-if [ ! -e /usr/lib/mono/4.5/Microsoft.VisualBasic.dll ]; then
-  apt-get update && apt-get install -y mono-complete
-fi
+command -v mono >/dev/null || { apt-get update && apt-get install -y mono-complete; }
 dotnet build tests/VSDDataLayer.Tests -c Release -nologo -v q -clp:"ErrorsOnly;NoSummary"
 runner="$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
 out=$(mktemp)

@@ -4,6 +4,9 @@
 # its database anew and loads src/VSDDB.sql through itself. stop.sh stops both.
 set -euo pipefail
 here="$(cd "$(dirname "$0")" && pwd)"
+if (exec 3<>/dev/tcp/127.0.0.1/14330) 2>/dev/null; then
+  echo "SQL Server stand-in already running on 127.0.0.1,14330"; exit 0
+fi
 if ! ls /usr/lib/postgresql/*/bin/initdb >/dev/null 2>&1; then
   apt-get update && apt-get install -y postgresql
 fi
@@ -18,7 +21,7 @@ if ! "${pg[@]}" "$bin/pg_ctl" -D "$data" status >/dev/null 2>&1; then
   "${pg[@]}" "$bin/pg_ctl" -D "$data" -l "$data/server.log" -w \
     -o "-p 5433 -k $data -c listen_addresses=127.0.0.1 -c max_connections=300" start >/dev/null
 fi
-dotnet build "$here" -c Release -nologo -v q >/dev/null
+build=$(dotnet build "$here" -c Release -nologo -v q -clp:ErrorsOnly) || { echo "$build" >&2; exit 1; }
 out="$here/bin/Release/net10.0"
 nohup dotnet "$out/SqlServerStandIn.dll" "$here/StandIn.config" >"$data/standin.log" 2>&1 &
 echo $! >"$data/standin.pid"
