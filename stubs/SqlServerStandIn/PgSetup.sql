@@ -1,11 +1,15 @@
 -- SQL Server stand-in: what PostgreSQL lacks of the T-SQL that the data layer sends.
 -- Run in each database that the stand-in creates, before the database script.
+-- SQL Server's default collation compares and sorts without regard to case (but not to accents);
+-- the stand-in gives it to each character column of CREATE TABLE
+CREATE COLLATION vsd_ci (provider = icu, locale = 'und-u-ks-level2', deterministic = false);
+
 CREATE FUNCTION getdate() RETURNS timestamp(3) LANGUAGE sql VOLATILE
   AS $$ SELECT clock_timestamp()::timestamp(3) $$;
 
 -- Dates as CONVERT writes them (113: '16 Dec 2026 14:05:09:123', 106: '16 Dec 2026'), or '01/01/1910'
 CREATE FUNCTION vsd_date(s varchar) RETURNS timestamp(3) LANGUAGE sql IMMUTABLE STRICT
-  AS $$ SELECT regexp_replace(s, '(\d+:\d+:\d+):(\d+)', '\1.\2')::text::timestamp(3) $$;
+  AS $$ SELECT regexp_replace(s COLLATE "C", '(\d+:\d+:\d+):(\d+)', '\1.\2')::text::timestamp(3) $$;
 CREATE CAST (varchar AS timestamp) WITH FUNCTION vsd_date(varchar) AS IMPLICIT;
 
 CREATE FUNCTION vsd_convert(t timestamp, style int) RETURNS varchar LANGUAGE sql STABLE STRICT

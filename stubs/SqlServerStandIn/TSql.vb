@@ -29,7 +29,7 @@ End Class
 
 ' One statement of a batch, as PostgreSQL gets it, or what the stand-in does itself
 Friend Class PgStatement
-    Public Kind As String          ' SQL, RESEED, NOOP, PREPAREDOC, DECLARE, BEGIN, COMMIT, ROLLBACK
+    Public Kind As String          ' SQL, RESEED, NOOP, PREPAREDOC, DECLARE
     Public Sql As String
     Public Command As String       ' the statement's first word, for the DONE token
     Public Line As Integer
@@ -50,7 +50,7 @@ End Class
 
 Friend Module TSql
 
-    Private ReadOnly StatementStarts As String() = {"INSERT", "UPDATE", "DELETE", "DECLARE", "EXEC", "EXECUTE", "BEGIN", "COMMIT", "ROLLBACK", "CREATE", "DROP"}
+    Private ReadOnly StatementStarts As String() = {"INSERT", "UPDATE", "DELETE", "DECLARE", "EXEC", "CREATE"}
 
     Public Function Tokenize(ByVal s As String) As List(Of Tok)
         Dim loToks As New List(Of Tok)
@@ -145,7 +145,7 @@ Friend Module TSql
             If liDepth = 0 AndAlso t.Kind = TokKind.Word AndAlso HasWords(loCur) Then
                 If t.IsWord(StatementStarts) AndAlso Not PrevWord(loCur).IsWord("ON") Then
                     lbCut = True
-                ElseIf t.IsWord("SET") AndAlso NextWord(loToks, i) IsNot Nothing AndAlso NextWord(loToks, i).IsWord("IDENTITY_INSERT", "TRANSACTION") Then
+                ElseIf t.IsWord("SET") AndAlso NextWord(loToks, i) IsNot Nothing AndAlso NextWord(loToks, i).IsWord("IDENTITY_INSERT") Then
                     lbCut = True
                 End If
             End If
@@ -207,7 +207,7 @@ Friend Module TSql
                 st.Kind = "DECLARE"
                 st.Target = String.Join(",", w.FindAll(Function(t) t.Kind = TokKind.Var).ConvertAll(Function(t) t.Text.ToLowerInvariant()))
                 Return st
-            Case "EXEC", "EXECUTE"
+            Case "EXEC"
                 If w.Count >= 4 AndAlso w(1).IsWord("SP_XML_PREPAREDOCUMENT") AndAlso w(2).Kind = TokKind.Var Then
                     st.Kind = "PREPAREDOC"
                     st.Target = w(2).Text.ToLowerInvariant()
@@ -225,17 +225,9 @@ Friend Module TSql
                     End If
                     Return st
                 End If
-                If w.Count > 4 AndAlso w(1).IsWord("TRANSACTION") Then
-                    st.Sql = "SET SESSION CHARACTERISTICS AS " & String.Join(" ", w.GetRange(1, w.Count - 1).ConvertAll(Function(t) t.Text))
-                    Return st
-                End If
-            Case "BEGIN", "COMMIT", "ROLLBACK"
-                If w.Count = 1 OrElse w(1).IsWord("TRAN", "TRANSACTION") Then
-                    st.Kind = st.Command
-                    Return st
-                End If
         End Select
 
+        Dim lbTable As Boolean = st.Command = "CREATE" AndAlso w.Count > 1 AndAlso w(1).IsWord("TABLE")
         Dim sb As New StringBuilder
         Dim i As Integer = 0
         While i < aoToks.Count
@@ -244,7 +236,17 @@ Friend Module TSql
                 Dim lsLower As String = t.Text.ToLowerInvariant()
                 If Not st.Names.ContainsKey(lsLower) Then st.Names(lsLower) = t.Text
             End If
-            If t.IsWord("DATETIME") Then
+            If lbTable AndAlso t.IsWord("CHAR", "VARCHAR", "NVARCHAR", "TEXT", "NTEXT") Then
+                ' a character column compares and sorts as under SQL Server's default collation (PgSetup.sql)
+                sb.Append(If(t.IsWord("NTEXT"), "text", If(t.IsWord("NVARCHAR"), "varchar", t.Text)))
+                If NextIs(aoToks, i, "(") Then
+                    sb.Append("(" & String.Join("", TakeParens(aoToks, i).ConvertAll(Function(x) x.Text)) & ")")
+                Else
+                    i += 1
+                End If
+                sb.Append(" COLLATE vsd_ci")
+                Continue While
+            ElseIf t.IsWord("DATETIME") Then
                 sb.Append("timestamp(3)")
             ElseIf t.IsWord("NTEXT") Then
                 sb.Append("text")
@@ -336,7 +338,7 @@ Friend Module TSql
         Return aoToks.GetRange(liStart, i - 1 - liStart)
     End Function
 
-    ' OPENXML(@idoc, 'rowpattern', flags) WITH (col type ['pattern'], ...) -> XMLTABLE over the prepared
+    ' OPENXML(@idoc, 'rowpattern', 0) WITH (col type ['pattern'], ...) -> XMLTABLE over the prepared
     ' document, whose elements carry their node id (mpid) and their parent's (mpparentid)
     Private Function OpenXml(ByVal aoToks As List(Of Tok), ByRef i As Integer, ByVal st As PgStatement,
                              ByVal aoVars As Dictionary(Of String, Object), ByVal aoDocs As Dictionary(Of Integer, String)) As String
@@ -348,7 +350,6 @@ Friend Module TSql
         End If
         liDoc = CInt(aoVars(lsDocVar))
         Dim lsRowPath As String = loArgs(2).Text
-        Dim lbElements As Boolean = loArgs.Count > 4 AndAlso (CInt(loArgs(4).Text) And 2) = 2
 
         While i < aoToks.Count AndAlso aoToks(i).Kind = TokKind.Space
             i += 1
@@ -374,7 +375,7 @@ Friend Module TSql
                     lsPath = loCol(loCol.Count - 1).Text.Replace("@mp:id", "@mpid").Replace("@mp:parentid", "@mpparentid")
                     loType = loCol.GetRange(1, loCol.Count - 2)
                 Else
-                    lsPath = "'" & If(lbElements, "", "@") & lsName & "'"
+                    lsPath = "'@" & lsName & "'"
                     loType = loCol.GetRange(1, loCol.Count - 1)
                 End If
                 Dim lsType As String = String.Join("", loType.ConvertAll(Function(x) x.Text)).ToLowerInvariant()

@@ -22,7 +22,6 @@ Friend Class TSqlSession
     Public Sub Execute(ByVal asBatch As String, ByVal aoParams As Dictionary(Of String, Object()), ByVal w As TdsWriter, ByVal abInProc As Boolean, ByVal asProc As String)
         Dim loVars As New Dictionary(Of String, Object)
         Dim liLine As Integer = 1
-        Dim lbSavepoint As Boolean = False
         Try
             For Each loToks As List(Of Tok) In TSql.Split(asBatch)
                 Dim st As PgStatement = TSql.Translate(loToks, asBatch, aoParams, loVars, m_oDocs)
@@ -40,46 +39,18 @@ Friend Class TSqlSession
                             loSrc = aoParams(st.Source)(1)
                         End If
                         loVars(st.Target) = PrepareDoc(CStr(loSrc))
-                    Case "BEGIN", "COMMIT", "ROLLBACK"
-                        Run(st.Kind)
-                        InTran = st.Kind = "BEGIN"
                     Case "SQL", "RESEED"
-                        If InTran Then
-                            Run("SAVEPOINT vsd_stmt")
-                            lbSavepoint = True
-                        End If
                         RunStatement(st, w, abInProc)
-                        If lbSavepoint Then
-                            Run("RELEASE SAVEPOINT vsd_stmt")
-                            lbSavepoint = False
-                        End If
                 End Select
             Next
         Catch e As SqlSyntaxException
             w.ErrorToken(e.Number, 15, e.Message, asProc, liLine)
         Catch e As PostgresException
-            If lbSavepoint Then
-                Run("ROLLBACK TO SAVEPOINT vsd_stmt")
-            End If
-            w.ErrorToken(ErrorNumber(e.SqlState), 16, e.MessageText, asProc, liLine)
+            w.ErrorToken(50000, 16, e.MessageText, asProc, liLine)
         Catch e As XmlException
             w.ErrorToken(6602, 16, "The error description is '" & e.Message & "'.", asProc, liLine)
         End Try
     End Sub
-
-    ' SQL Server's numbers for the errors a caller may look for
-    Private Function ErrorNumber(ByVal asState As String) As Integer
-        Select Case asState
-            Case "23505" : Return 2627
-            Case "23502" : Return 515
-            Case "23503" : Return 547
-            Case "42P01" : Return 208
-            Case "42703" : Return 207
-            Case "42601" : Return 102
-            Case "22001" : Return 8152
-            Case Else : Return 50000
-        End Select
-    End Function
 
     Private Sub RunStatement(ByVal st As PgStatement, ByVal w As TdsWriter, ByVal abInProc As Boolean)
         Dim lbToken As Byte = If(abInProc, TdsWriter.TOKEN_DONEINPROC, TdsWriter.TOKEN_DONE)

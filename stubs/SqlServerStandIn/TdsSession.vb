@@ -46,8 +46,6 @@ Friend Class TdsSession
                         Rpc(abMsg, w)
                     Case &HE
                         TransactionRequest(abMsg, w)
-                    Case &H6
-                        w.Done(TdsWriter.TOKEN_DONE, TdsWriter.DONE_ATTN, 0, 0)
                     Case Else
                         Exit Do
                 End Select
@@ -175,21 +173,9 @@ Friend Class TdsSession
         Return BitConverter.ToInt32(ab, 0)
     End Function
 
-    ' RPC: sp_executesql @stmt, @params, @p1 = ..., ...
+    ' RPC: sp_executesql, sent by its procedure id: @stmt, @params, @p1 = ..., ...
     Private Sub Rpc(ByVal ab As Byte(), ByVal w As TdsWriter)
-        Dim liPos As Integer = HeadersLength(ab)
-        Dim liNameLen As Integer = BitConverter.ToUInt16(ab, liPos)
-        liPos += 2
-        Dim lsProc As String
-        If liNameLen = &HFFFF Then
-            lsProc = If(BitConverter.ToUInt16(ab, liPos) = 10, "sp_executesql", "proc " & BitConverter.ToUInt16(ab, liPos))
-            liPos += 2
-        Else
-            lsProc = Encoding.Unicode.GetString(ab, liPos, liNameLen * 2)
-            liPos += liNameLen * 2
-        End If
-        liPos += 2
-
+        Dim liPos As Integer = HeadersLength(ab) + 6   ' past 0xFFFF, the procedure id and the option flags
         Dim loParams As New Dictionary(Of String, Object())
         Dim lsStmt As String = Nothing
         Dim liIndex As Integer = 0
@@ -205,11 +191,7 @@ Friend Class TdsSession
             liIndex += 1
         End While
 
-        If lsProc.ToLowerInvariant() <> "sp_executesql" Then
-            w.ErrorToken(2812, 16, "Could not find stored procedure '" & lsProc & "'.", "", 1)
-        Else
-            m_oSql.Execute(lsStmt, loParams, w, True, lsProc)
-        End If
+        m_oSql.Execute(lsStmt, loParams, w, True, "sp_executesql")
         w.ReturnStatus(If(w.FirstError Is Nothing, 0, -6))
         w.Done(TdsWriter.TOKEN_DONEPROC, If(w.FirstError Is Nothing, 0, TdsWriter.DONE_ERROR), &HE0, 0)
     End Sub
@@ -225,10 +207,8 @@ Friend Class TdsSession
                 aiPos += 2 + liLen
                 Select Case liLen
                     Case 0 : Return New Object() {If(liMax = 2, NpgsqlDbType.Smallint, NpgsqlDbType.Integer), Nothing}
-                    Case 1 : Return New Object() {NpgsqlDbType.Smallint, CShort(ab(aiPos - 1))}
                     Case 2 : Return New Object() {NpgsqlDbType.Smallint, BitConverter.ToInt16(ab, aiPos - 2)}
-                    Case 4 : Return New Object() {NpgsqlDbType.Integer, BitConverter.ToInt32(ab, aiPos - 4)}
-                    Case Else : Return New Object() {NpgsqlDbType.Bigint, BitConverter.ToInt64(ab, aiPos - 8)}
+                    Case Else : Return New Object() {NpgsqlDbType.Integer, BitConverter.ToInt32(ab, aiPos - 4)}
                 End Select
             Case &HA7, &HAF, &HE7
                 Dim lbUnicode As Boolean = liType = &HE7

@@ -8,7 +8,6 @@ Friend Class TdsWriter
     Public Const DONE_MORE As Integer = &H1
     Public Const DONE_ERROR As Integer = &H2
     Public Const DONE_COUNT As Integer = &H10
-    Public Const DONE_ATTN As Integer = &H20
     Public Const TOKEN_DONE As Byte = &HFD
     Public Const TOKEN_DONEPROC As Byte = &HFE
     Public Const TOKEN_DONEINPROC As Byte = &HFF
