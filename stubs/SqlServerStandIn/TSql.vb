@@ -29,7 +29,7 @@ End Class
 
 ' One statement of a batch, as PostgreSQL gets it, or what the stand-in does itself
 Friend Class PgStatement
-    Public Kind As String          ' SQL, RESEED, NOOP, PREPAREDOC, DECLARE
+    Public Kind As String          ' SQL, RESEED, NOOP, PREPAREDOC, DECLARE, BEGIN, COMMIT
     Public Sql As String
     Public Command As String       ' the statement's first word, for the DONE token
     Public Line As Integer
@@ -223,6 +223,15 @@ Friend Module TSql
                         st.Params.Add(New Object() {NpgsqlDbType.Text, w(2).Text})
                         st.Sql = "SELECT vsd_reseed($1)"
                     End If
+                    Return st
+                End If
+                If w.Count > 4 AndAlso w(1).IsWord("TRANSACTION") Then
+                    st.Sql = "SET SESSION CHARACTERISTICS AS " & String.Join(" ", w.GetRange(1, w.Count - 1).ConvertAll(Function(t) t.Text))
+                    Return st
+                End If
+            Case "BEGIN", "COMMIT"
+                If w.Count = 1 OrElse w(1).IsWord("TRAN", "TRANSACTION") Then
+                    st.Kind = st.Command
                     Return st
                 End If
         End Select

@@ -39,6 +39,9 @@ Friend Class TSqlSession
                             loSrc = aoParams(st.Source)(1)
                         End If
                         loVars(st.Target) = PrepareDoc(CStr(loSrc))
+                    Case "BEGIN", "COMMIT"
+                        Run(st.Kind)
+                        InTran = st.Kind = "BEGIN"
                     Case "SQL", "RESEED"
                         RunStatement(st, w, abInProc)
                 End Select
