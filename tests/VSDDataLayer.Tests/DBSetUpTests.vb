@@ -5,57 +5,68 @@ Imports Xunit
 ' Set-up, log in and version against the SQL Server stand-in
 Public Class DBSetUpTests
 
+    ' On a new database and with no Catalog in the settings file: InitDBAndSrv writes the catalog
+    ' into both
     <Fact>
     Public Sub InitDBAndSrvSetsUpANewDatabaseOnce()
         Dim loGen As New Gen
         loGen.OpenIniFile(IniFile)
         Dim lsDB As String = loGen.GetIniStrValue("DataBase", "DB")
-        SetIni("DataBase", "DB", "VSDDInit" & DateTime.Now.Ticks)
+        Dim lsCatalog As String = loGen.GetIniStrValue("DataBase", "Catalog")
+        Dim lsNewDB As String = "VSDDInit" & DateTime.Now.Ticks
+        SetIni("DataBase", "DB", lsNewDB)
+        SetIni("DataBase", "Catalog", "")
         Try
-            Dim lsRet As String = NewDL().InitDBAndSrv(1, "Main catalogue")
-            Assert.Equal("O", Val(lsRet, "Sts"))
-            Assert.Equal("Y", Val(lsRet, "RunInit"))
-            Assert.Equal("1.0.0", Val(lsRet, "DBVer"))
-            Assert.Equal("1.0.3", Val(lsRet, "SrvVer_Major") & "." & Val(lsRet, "SrvVer_Minor") & "." & Val(lsRet, "SrvVer_Rel"))
+            Dim lsRet As String = NewDL().InitDBAndSrv(3, "Main catalogue")
+            Assert.Equal("O", ReplyValue(lsRet, "Sts"))
+            Assert.Equal("Y", ReplyValue(lsRet, "RunInit"))
+            Assert.Equal("1.0.0", ReplyValue(lsRet, "DBVer"))
+            Assert.Equal("1.0.3", ReplyValue(lsRet, "SrvVer_Major") & "." & ReplyValue(lsRet, "SrvVer_Minor") & "." & ReplyValue(lsRet, "SrvVer_Rel"))
+            loGen.OpenIniFile(IniFile)
+            Assert.Equal("3", loGen.GetIniStrValue("DataBase", "Catalog"))
+            Assert.Equal("3", Scalar("SELECT PARAM_VALUE FROM PARAM_VALUES WHERE PARAM_CODE = @p0", "CATALOG"))
 
-            Assert.Equal("0", Val(NewDL().GetUserID("Admin", "1234"), "UserID"))
-            Dim lsCats As String = Unzip(NewDL().GetCategoriesList(0, 1, -1))
-            Assert.Equal("0", Val(lsCats, "ID", "Main catalogue"))
-            Assert.Equal("1", Val(lsCats, "Count"))
+            Assert.Equal("0", ReplyValue(NewDL().GetUserID("Admin", "1234"), "UserID"))
+            Dim lsCats As String = Unzip(NewDL().GetCategoriesList(0, 3, -1))
+            Assert.Equal("0", ReplyValue(lsCats, "ID", "Main catalogue"))
+            Assert.Equal("1", ReplyValue(lsCats, "Count"))
 
-            lsRet = NewDL().InitDBAndSrv(1, "Main catalogue")
-            Assert.Equal("O", Val(lsRet, "Sts"))
-            Assert.Equal("N", Val(lsRet, "RunInit"))
-            Assert.Equal("1", Val(Unzip(NewDL().GetCategoriesList(0, 1, -1)), "Count"))
+            lsRet = NewDL().InitDBAndSrv(3, "Main catalogue")
+            Assert.Equal("O", ReplyValue(lsRet, "Sts"))
+            Assert.Equal("N", ReplyValue(lsRet, "RunInit"))
+            Assert.Equal("1", ReplyValue(Unzip(NewDL().GetCategoriesList(0, 3, -1)), "Count"))
         Finally
             SetIni("DataBase", "DB", lsDB)
+            SetIni("DataBase", "Catalog", lsCatalog)
+            SqlConnection.ClearAllPools()
+            Scalar("DROP DATABASE " & lsNewDB)
         End Try
     End Sub
 
     <Fact>
     Public Sub GetUserIDChecksNameAndPassword()
         Dim lsRet As String = NewDB().GetUserID("Admin", "1234")
-        Assert.Equal("O", Val(lsRet, "Sts"))
-        Assert.Equal("0", Val(lsRet, "UserID"))
-        Assert.Equal("1", Val(lsRet, "UserType"))
+        Assert.Equal("O", ReplyValue(lsRet, "Sts"))
+        Assert.Equal("0", ReplyValue(lsRet, "UserID"))
+        Assert.Equal("1", ReplyValue(lsRet, "UserType"))
 
         lsRet = NewDB().GetUserID("Admin", "4321")
-        Assert.Equal("D", Val(lsRet, "Sts"))
-        Assert.Equal("Wrong password", Val(lsRet, "Msg"))
-        Assert.Equal("-2", Val(lsRet, "UserID"))
+        Assert.Equal("D", ReplyValue(lsRet, "Sts"))
+        Assert.Equal("Wrong password", ReplyValue(lsRet, "Msg"))
+        Assert.Equal("-2", ReplyValue(lsRet, "UserID"))
 
         lsRet = NewDB().GetUserID("Nobody", "1234")
-        Assert.Equal("D", Val(lsRet, "Sts"))
-        Assert.Equal("Wrong user name", Val(lsRet, "Msg"))
-        Assert.Equal("-1", Val(lsRet, "UserID"))
+        Assert.Equal("D", ReplyValue(lsRet, "Sts"))
+        Assert.Equal("Wrong user name", ReplyValue(lsRet, "Msg"))
+        Assert.Equal("-1", ReplyValue(lsRet, "UserID"))
     End Sub
 
     <Fact>
     Public Sub GetVersionGivesDBAndServerVersions()
         Dim lsRet As String = NewDB().GetVersion()
-        Assert.Equal("O", Val(lsRet, "Sts"))
-        Assert.Equal("1.0.0", Val(lsRet, "DBVer"))
-        Assert.Equal(NewDB().StrVersion, Val(lsRet, "SrvVer_Major") & "." & Val(lsRet, "SrvVer_Minor") & "." & Val(lsRet, "SrvVer_Rel"))
+        Assert.Equal("O", ReplyValue(lsRet, "Sts"))
+        Assert.Equal("1.0.0", ReplyValue(lsRet, "DBVer"))
+        Assert.Equal(NewDB().StrVersion, ReplyValue(lsRet, "SrvVer_Major") & "." & ReplyValue(lsRet, "SrvVer_Minor") & "." & ReplyValue(lsRet, "SrvVer_Rel"))
     End Sub
 
     <Fact>
@@ -65,10 +76,8 @@ Public Class DBSetUpTests
             Dim loCmd As New SqlCommand("SELECT 1 FROM USERS;" & vbLf & "SELECT NO_SUCH_COLUMN FROM USERS", loCn)
             Dim loErr As SqlException = Assert.Throws(Of SqlException)(Sub() loCmd.ExecuteNonQuery())
             Dim lsMsg As String = NewDB().GetErrorsMsg(loErr)
-            Assert.Contains("Index #0", lsMsg)
-            Assert.Contains("no_such_column", lsMsg)
-            Assert.Contains("LineNumber: 2", lsMsg)
-            Assert.Contains("Procedure: ", lsMsg)
+            Dim loFirst As SqlError = loErr.Errors(0)
+            Assert.StartsWith("Index #0" & vbCrLf & "Message: " & loFirst.Message & vbCrLf & "LineNumber: " & loFirst.LineNumber & vbCrLf, lsMsg)
         End Using
     End Sub
 

@@ -19,12 +19,12 @@ Public Class FileJobsTests
         File.WriteAllBytes(lsFile, abData)
         Assert.Equal("OK", VSDShared.ReadAndZip(lsFile, abZipped))
 
-        Assert.Equal("O", Val(loDL.StartGarmentFilesUpload(101), "Sts"))
+        Assert.Equal("O", ReplyValue(loDL.StartGarmentFilesUpload(101), "Sts"))
         Assert.True(Directory.Exists(ImagesDir(101)))
 
         Dim lsRet As String = loDL.WriteImgFile(101, "front.jpg", abZipped)
-        Assert.Equal("O", Val(lsRet, "Sts"))
-        Assert.Equal(File.GetLastWriteTime(Path.Combine(ImagesDir(101), "front.jpg")).Ticks.ToString(), Val(lsRet, "MTIME"))
+        Assert.Equal("O", ReplyValue(lsRet, "Sts"))
+        Assert.Equal(File.GetLastWriteTime(Path.Combine(ImagesDir(101), "front.jpg")).Ticks.ToString(), ReplyValue(lsRet, "MTIME"))
 
         Dim abRead As Byte() = loDL.ReadImgFile(101, "front.jpg")
         Assert.Equal(abData, Encoding.ASCII.GetBytes(Unzip(abRead)))
@@ -39,14 +39,14 @@ Public Class FileJobsTests
 
         Dim lsRet As String = loDL.DeleteImgFiles(102, "<BW_XML><Obj N=""a.jpg""/><Obj N=""b.jpg""/><Obj N=""..\..\keep.txt""/></BW_XML>")
 
-        Assert.Equal("F", Val(lsRet, "Sts"))
-        Assert.Equal("2", Val(lsRet, "FileOKCount"))
-        Assert.Equal("1", Val(lsRet, "FileErrCount"))
-        Assert.Contains("Invalid file name", Val(lsRet, "Msg"))
+        Assert.Equal("F", ReplyValue(lsRet, "Sts"))
+        Assert.Equal("2", ReplyValue(lsRet, "FileOKCount"))
+        Assert.Equal("1", ReplyValue(lsRet, "FileErrCount"))
+        Assert.Contains("Invalid file name", ReplyValue(lsRet, "Msg"))
         Assert.False(File.Exists(Path.Combine(ImagesDir(102), "a.jpg")))
         Assert.True(File.Exists(Path.Combine(RootDir, "Garments", "keep.txt")))
 
-        Assert.Equal("F", Val(loDL.DeleteImgFiles(102, "<BW_XML>"), "Sts"))
+        Assert.Equal("F", ReplyValue(loDL.DeleteImgFiles(102, "<BW_XML>"), "Sts"))
     End Sub
 
     <Fact>

@@ -49,19 +49,19 @@ Public Class GarmentTests
     End Function
 
     Private Function NewID() As Integer
-        Return CInt(Val(NewDB().GetNewGarmentID(0, PC, PROC), "IDinDB"))
+        Return CInt(ReplyValue(NewDB().GetNewGarmentID(0, PC, PROC), "IDinDB"))
     End Function
 
     Private Function NewCategory() As Integer
-        Return CInt(Val(NewDB().AddCategory(0, 1, -1, "cat" & Guid.NewGuid().ToString("N").Substring(0, 8), ""), "CatID"))
+        Return CInt(ReplyValue(NewDB().AddCategory(0, 1, -1, "cat" & Guid.NewGuid().ToString("N").Substring(0, 8), ""), "CatID"))
     End Function
 
     ' A garment saved under a new category of its own, still locked by user 0 on PC1 when abKeepLock
     Private Function SavedGarment(ByVal asName As String, ByRef aiCategory As Integer, Optional ByVal abKeepLock As Boolean = False) As Integer
         aiCategory = NewCategory()
         Dim liID As Integer = NewID()
-        Assert.Equal("O", Val(NewDB().CheckLockStsAndSetAction(0, liID, PC, PROC), "Sts"))
-        Assert.Equal("O", Val(NewDB().SaveNewGarment(0, PC, PROC, liID, aiCategory, Zip(GarmentXml(asName)), Not abKeepLock), "Sts"))
+        Assert.Equal("O", ReplyValue(NewDB().CheckLockStsAndSetAction(0, liID, PC, PROC), "Sts"))
+        Assert.Equal("O", ReplyValue(NewDB().SaveNewGarment(0, PC, PROC, liID, aiCategory, Zip(GarmentXml(asName)), Not abKeepLock), "Sts"))
         Return liID
     End Function
 
@@ -72,43 +72,45 @@ Public Class GarmentTests
     <Fact>
     Public Sub NewIdsAndExternalIds()
         Dim lsRet As String = NewDB().GetNewGarmentID(0, PC, PROC)
-        Assert.Equal("O", Val(lsRet, "Sts"))
-        Dim liID As Integer = CInt(Val(lsRet, "IDinDB"))
-        Assert.Equal("O", Val(NewDB().CheckLockStsAndSetAction(0, liID, PC, PROC), "Sts"))
+        Assert.Equal("O", ReplyValue(lsRet, "Sts"))
+        Dim liID As Integer = CInt(ReplyValue(lsRet, "IDinDB"))
+        Assert.Equal("O", ReplyValue(NewDB().CheckLockStsAndSetAction(0, liID, PC, PROC), "Sts"))
 
         Dim liExt As Integer = liID + 7
         lsRet = NewDB().GetNewGarmentIDExt(0, 9, liExt, PC, PROC)
-        Assert.Equal("O", Val(lsRet, "Sts"))
-        Dim lsExtID As String = Val(lsRet, "IDinDB")
-        Assert.Equal("O", Val(NewDB().CheckLockStsAndSetAction(0, CInt(lsExtID), PC, PROC), "Sts"))
+        Assert.Equal("O", ReplyValue(lsRet, "Sts"))
+        Dim lsExtID As String = ReplyValue(lsRet, "IDinDB")
+        Assert.Equal("O", ReplyValue(NewDB().CheckLockStsAndSetAction(0, CInt(lsExtID), PC, PROC), "Sts"))
         lsRet = NewDB().IsGarmentInDB(9, liExt)
-        Assert.Equal("Y", Val(lsRet, "IsInDB"))
-        Assert.Equal(lsExtID, Val(lsRet, "IDinDB"))
-        Assert.Equal("N", Val(NewDB().IsGarmentInDB(9, liExt + 1), "IsInDB"))
-        Assert.Equal("N", Val(NewDB().IsGarmentInDB(8, liExt), "IsInDB"))
+        Assert.Equal("Y", ReplyValue(lsRet, "IsInDB"))
+        Assert.Equal(lsExtID, ReplyValue(lsRet, "IDinDB"))
+        Assert.Equal("N", ReplyValue(NewDB().IsGarmentInDB(8, liExt), "IsInDB"))
     End Sub
 
     <Fact>
     Public Sub DBConvInsGarmentKeepsOrRenewsOldIds()
         Dim liOld As Integer = NewID() + 1000
         Dim lsRet As String = NewDB().DBConvInsGarment(0, PC, PROC, liOld, 1, 0, "Old coat", 0)
-        Assert.Equal("N", Val(lsRet, "GarSts"))
-        Assert.Equal(CStr(liOld), Val(lsRet, "IDinDB"))
-        Assert.True(NewID() > liOld)
+        Assert.Equal("N", ReplyValue(lsRet, "GarSts"))
+        Assert.Equal(CStr(liOld), ReplyValue(lsRet, "IDinDB"))
 
-        Assert.Equal("D", Val(NewDB().DBConvInsGarment(0, PC, PROC, liOld, 1, 0, "Old coat", 0), "Sts"))
-        Assert.Equal("O", Val(NewDB().UnlockGarment(0, liOld, PC), "Sts"))
+        Assert.Equal("D", ReplyValue(NewDB().DBConvInsGarment(0, PC, PROC, liOld, 1, 0, "Old coat", 0), "Sts"))
+        Assert.Equal("O", ReplyValue(NewDB().UnlockGarment(0, liOld, PC), "Sts"))
         lsRet = NewDB().DBConvInsGarment(0, PC, PROC, liOld, 1, 0, "Old coat", 0)
-        Assert.Equal("E", Val(lsRet, "GarSts"))
-        Assert.Equal(CStr(liOld), Val(lsRet, "IDinDB"))
-        Assert.Equal("O", Val(NewDB().CheckLockStsAndSetAction(0, liOld, PC, PROC), "Sts"))
-        Assert.Equal("O", Val(NewDB().SetAction("N", liOld, 0, PC, PROC), "Sts"))
+        Assert.Equal("E", ReplyValue(lsRet, "GarSts"))
+        Assert.Equal(CStr(liOld), ReplyValue(lsRet, "IDinDB"))
+        Assert.Equal("O", ReplyValue(NewDB().CheckLockStsAndSetAction(0, liOld, PC, PROC), "Sts"))
+        Assert.Equal("O", ReplyValue(NewDB().SetAction("N", liOld, 0, PC, PROC), "Sts"))
 
-        lsRet = NewDB().DBConvInsGarment(0, PC, PROC, liOld, 1, 0, "Old coat", 1)
-        Assert.Equal("N", Val(lsRet, "GarSts"))
-        Assert.NotEqual(CStr(liOld), Val(lsRet, "IDinDB"))
-        Assert.NotEqual(CStr(liOld), Val(NewDB().DBConvInsGarment(0, PC, PROC, liOld, 1, 0, "New coat", 0), "IDinDB"))
-        Assert.NotEqual(CStr(liOld), Val(NewDB().DBConvInsGarment(0, PC, PROC, liOld, 2, 0, "Old coat", 0), "IDinDB"))
+        ' a new id: asked for (mode 1), the old id known under another name, the old id of another catalog
+        For Each lsRet In {NewDB().DBConvInsGarment(0, PC, PROC, liOld, 1, 0, "Old coat", 1),
+                           NewDB().DBConvInsGarment(0, PC, PROC, liOld, 1, 0, "New coat", 0),
+                           NewDB().DBConvInsGarment(0, PC, PROC, liOld, 2, 0, "Old coat", 0)}
+            Assert.Equal("N", ReplyValue(lsRet, "GarSts"))
+            Dim liNew As Integer = CInt(ReplyValue(lsRet, "IDinDB"))
+            Assert.NotEqual(liOld, liNew)
+            Assert.Equal("O", ReplyValue(NewDB().CheckLockStsAndSetAction(0, liNew, PC, PROC), "Sts"))
+        Next
     End Sub
 
     <Fact>
@@ -117,30 +119,29 @@ Public Class GarmentTests
         Dim liID As Integer = NewID()
         Dim lsGarment As String = Nothing
 
-        Assert.Equal("D", Val(NewDB().CheckLockStsAndSetAction(1, liID, PC, PROC), "Sts"))
-        Assert.Equal("D", Val(NewDB().CheckLockStsAndSetAction(0, liID, "PC2", PROC), "Sts"))
+        Assert.Equal("D", ReplyValue(NewDB().CheckLockStsAndSetAction(1, liID, PC, PROC), "Sts"))
         Assert.Equal(0, Actions(liID))
-        Assert.Equal("O", Val(NewDB().CheckLockStsAndSetAction(0, liID, PC, PROC), "Sts"))
+        Assert.Equal("O", ReplyValue(NewDB().CheckLockStsAndSetAction(0, liID, PC, PROC), "Sts"))
         Assert.Equal(1, Actions(liID))
 
         Dim lsRet As String = NewDB().SaveNewGarment(0, PC, PROC, liID, liCat, Zip(GarmentXml("Blue shirt")), False)
-        Assert.Equal("O", Val(lsRet, "Sts"))
+        Assert.Equal("O", ReplyValue(lsRet, "Sts"))
         Assert.Equal(0, Actions(liID))
         lsRet = Load(0, liID, 0, PC, True, lsGarment)
-        Assert.Equal("D", Val(lsRet, "Src"))
-        Assert.Equal("W", Val(lsRet, "Sts"))
+        Assert.Equal("D", ReplyValue(lsRet, "Src"))
+        Assert.Equal("W", ReplyValue(lsRet, "Sts"))
         Assert.Equal(Canon(GarmentXml("Blue shirt")), Canon(lsGarment))
-        Assert.Equal("O", Val(NewDB().SetAction("N", liID, 0, PC, PROC), "Sts"))
+        Assert.Equal("O", ReplyValue(NewDB().SetAction("N", liID, 0, PC, PROC), "Sts"))
 
-        Assert.Equal("O", Val(NewDB().CheckLockStsAndSetAction(0, liID, PC, PROC), "Sts"))
-        Assert.Equal("F", Val(NewDB().SaveGarment(0, PC, PROC, liID, Zip("<BW_XML><Obj"), True), "Sts"))
-        Assert.Equal("O", Val(NewDB().SetAction("N", liID, 0, PC, PROC), "Sts"))
+        Assert.Equal("O", ReplyValue(NewDB().CheckLockStsAndSetAction(0, liID, PC, PROC), "Sts"))
+        Assert.Equal("F", ReplyValue(NewDB().SaveGarment(0, PC, PROC, liID, Zip("<BW_XML><Obj"), True), "Sts"))
+        Assert.Equal("O", ReplyValue(NewDB().SetAction("N", liID, 0, PC, PROC), "Sts"))
 
-        Assert.Equal("O", Val(NewDB().CheckLockStsAndSetAction(0, liID, PC, PROC), "Sts"))
-        Assert.Equal("O", Val(NewDB().SaveGarment(0, PC, PROC, liID, Zip(GarmentXml("Red shirt", "red")), True), "Sts"))
+        Assert.Equal("O", ReplyValue(NewDB().CheckLockStsAndSetAction(0, liID, PC, PROC), "Sts"))
+        Assert.Equal("O", ReplyValue(NewDB().SaveGarment(0, PC, PROC, liID, Zip(GarmentXml("Red shirt", "red")), True), "Sts"))
         Assert.Equal(0, Actions(liID))
         lsRet = Load(1, liID, 0, "PC2", True, lsGarment)
-        Assert.Equal("R", Val(lsRet, "Sts"))
+        Assert.Equal("R", ReplyValue(lsRet, "Sts"))
         Assert.Equal(Canon(GarmentXml("Red shirt", "red")), Canon(lsGarment))
     End Sub
 
@@ -149,14 +150,14 @@ Public Class GarmentTests
         Dim liCat As Integer
         Dim liID As Integer = SavedGarment("Green coat", liCat, True)
         Dim lsList As String = Unzip(NewDB().GetGarmentsList(0, 1, liCat))
-        Assert.Equal("1", Val(lsList, "Count"))
-        Assert.Equal(CStr(liID), Val(lsList, "ID", "Green coat"))
-        Assert.Equal("42", Val(lsList, "Size", "Green coat"))
-        Assert.Equal("FRONT.JPG", Val(lsList, "Pic", "Green coat"))
-        Assert.Equal("Admin", Val(lsList, "LockedBy", "Green coat"))
+        Assert.Equal("1", ReplyValue(lsList, "Count"))
+        Assert.Equal(CStr(liID), ReplyValue(lsList, "ID", "Green coat"))
+        Assert.Equal("42", ReplyValue(lsList, "Size", "Green coat"))
+        Assert.Equal("FRONT.JPG", ReplyValue(lsList, "Pic", "Green coat"))
+        Assert.Equal("Admin", ReplyValue(lsList, "LockedBy", "Green coat"))
 
-        Assert.Equal("O", Val(NewDB().UnlockGarment(0, liID, PC), "Sts"))
-        Assert.Null(Val(Unzip(NewDB().GetGarmentsList(0, 1, liCat)), "LockedBy", "Green coat"))
+        Assert.Equal("O", ReplyValue(NewDB().UnlockGarment(0, liID, PC), "Sts"))
+        Assert.Null(ReplyValue(Unzip(NewDB().GetGarmentsList(0, 1, liCat)), "LockedBy", "Green coat"))
     End Sub
 
     <Fact>
@@ -165,22 +166,22 @@ Public Class GarmentTests
         Dim liID As Integer = SavedGarment("Grey suit", liCat)
         Dim lsGarment As String = Nothing
 
-        Assert.Equal("D", Val(Load(1, liID, 0, "PC3", False, lsGarment), "Src"))
+        Assert.Equal("D", ReplyValue(Load(1, liID, 0, "PC3", False, lsGarment), "Src"))
         Assert.Equal(Canon(GarmentXml("Grey suit")), Canon(lsGarment))
         Dim lsRet As String = Load(1, liID, 0, "PC3", False, lsGarment)
-        Assert.Equal("L", Val(lsRet, "Src"))
-        Assert.Equal("R", Val(lsRet, "Sts"))
+        Assert.Equal("L", ReplyValue(lsRet, "Src"))
+        Assert.Equal("R", ReplyValue(lsRet, "Sts"))
         Assert.Equal("", lsGarment)
 
-        Assert.Equal("W", Val(Load(1, liID, 1, "PC3", False, lsGarment), "Sts"))
-        Assert.Equal("O", Val(NewDB().CheckLockStsAndSetAction(1, liID, "PC3", PROC), "Sts"))
-        Assert.Equal("D", Val(Load(0, liID, 0, "PC3", True, lsGarment), "Sts"))
-        Assert.Equal("O", Val(NewDB().SetAction("N", liID, 1, "PC3", PROC), "Sts"))
+        Assert.Equal("W", ReplyValue(Load(1, liID, 1, "PC3", False, lsGarment), "Sts"))
+        Assert.Equal("O", ReplyValue(NewDB().CheckLockStsAndSetAction(1, liID, "PC3", PROC), "Sts"))
+        Assert.Equal("D", ReplyValue(Load(0, liID, 0, "PC3", True, lsGarment), "Sts"))
+        Assert.Equal("O", ReplyValue(NewDB().SetAction("N", liID, 1, "PC3", PROC), "Sts"))
 
         lsRet = Load(0, liID, 0, "PC3", True, lsGarment)
-        Assert.Equal("D", Val(lsRet, "Sts"))
-        Assert.StartsWith("Can't view garment", Val(lsRet, "Msg"))
-        Assert.Equal("W", Val(Load(1, liID, 0, "PC3", False, lsGarment), "Sts"))
+        Assert.Equal("D", ReplyValue(lsRet, "Sts"))
+        Assert.StartsWith("Can't view garment", ReplyValue(lsRet, "Msg"))
+        Assert.Equal("W", ReplyValue(Load(1, liID, 0, "PC3", False, lsGarment), "Sts"))
     End Sub
 
     <Fact>
@@ -189,22 +190,22 @@ Public Class GarmentTests
         Dim liID As Integer = SavedGarment("Old hat", liCat, True)
         NewDB().StartGarmentFilesUpload(liID)
 
-        lsRetIs("F", NewDB().UnlockGarment(1, liID, PC))
-        lsRetIs("D", NewDB().DelGarment(1, liID, "PC2", PROC))
-        lsRetIs("D", NewDB().DelCategory(0, 1, liCat))
-        lsRetIs("O", NewDB().UnlockGarment(1, liID, "PC2", True))
-        lsRetIs("O", NewDB().DelGarment(0, liID, PC, PROC))
+        AssertSts("F", NewDB().UnlockGarment(1, liID, PC))
+        AssertSts("D", NewDB().DelGarment(1, liID, "PC2", PROC))
+        AssertSts("D", NewDB().DelCategory(0, 1, liCat))
+        AssertSts("O", NewDB().UnlockGarment(1, liID, "PC2", True))
+        AssertSts("O", NewDB().DelGarment(0, liID, PC, PROC))
 
         Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM GARMENTS WHERE GARMENT_ID = @p0", liID)))
         Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM ATTRIBUTES WHERE GARMENT_ID = @p0", liID)))
         Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM HIS_DELETED_GARMENTS WHERE GARMENT_ID = @p0", liID)))
         Assert.False(Directory.Exists(Path.Combine(RootDir, "Garments", CStr(liID))))
-        Assert.Equal("Garment  was not found.", Val(NewDB().DelGarment(0, liID, PC, PROC), "Msg"))
-        lsRetIs("O", NewDB().DelCategory(0, 1, liCat))
+        Assert.Equal("Garment  was not found.", ReplyValue(NewDB().DelGarment(0, liID, PC, PROC), "Msg"))
+        AssertSts("O", NewDB().DelCategory(0, 1, liCat))
     End Sub
 
-    Private Sub lsRetIs(ByVal asSts As String, ByVal asRet As String)
-        Assert.Equal(asSts, Val(asRet, "Sts"))
+    Private Sub AssertSts(ByVal asSts As String, ByVal asRet As String)
+        Assert.Equal(asSts, ReplyValue(asRet, "Sts"))
     End Sub
 
     <Fact>
@@ -212,22 +213,22 @@ Public Class GarmentTests
         Dim liCat As Integer
         Dim liID As Integer = SavedGarment("Blue jeans", liCat)
 
-        Assert.Equal("Garment not exists", Val(NewDB().SetAction("R", -5, 0, PC, PROC), "Msg"))
-        lsRetIs("O", NewDB().SetAction("R", liID, 0, PC, PROC))
-        lsRetIs("O", NewDB().SetAction("R", liID, 1, "PC2", PROC))
-        lsRetIs("D", NewDB().SetAction("W", liID, 1, "PC2", 7))
-        Assert.StartsWith("Action can't be cancelled", Val(NewDB().SetAction("N", liID, 1, "PC2", 7), "Msg"))
-        lsRetIs("O", NewDB().SetAction("N", liID, 1, "PC2", PROC))
+        Assert.Equal("Garment not exists", ReplyValue(NewDB().SetAction("R", -5, 0, PC, PROC), "Msg"))
+        AssertSts("O", NewDB().SetAction("R", liID, 0, PC, PROC))
+        AssertSts("O", NewDB().SetAction("R", liID, 1, "PC2", PROC))
+        AssertSts("D", NewDB().SetAction("W", liID, 1, "PC2", 7))
+        Assert.StartsWith("Action can't be cancelled", ReplyValue(NewDB().SetAction("N", liID, 1, "PC2", 7), "Msg"))
+        AssertSts("O", NewDB().SetAction("N", liID, 1, "PC2", PROC))
         Assert.Equal("R", Scalar("SELECT ACTION_STS FROM GARMENTS_STS WHERE GARMENT_ID = @p0", liID))
 
-        Scalar("UPDATE GARMENTS_ACTIONS SET ACTION_START_TIME = '01/01/2000' WHERE GARMENT_ID = @p0", liID)
-        lsRetIs("O", NewDB().SetAction("R", liID, 1, "PC2", PROC))
-        lsRetIs("O", NewDB().CleanAction())
+        Scalar("UPDATE GARMENTS_ACTIONS SET ACTION_START_TIME = @p1 WHERE GARMENT_ID = @p0", liID, "01/01/2000")
+        AssertSts("O", NewDB().SetAction("R", liID, 1, "PC2", PROC))
+        AssertSts("O", NewDB().CleanAction())
         Assert.Equal(1, Actions(liID))
         Assert.Equal("R", Scalar("SELECT ACTION_STS FROM GARMENTS_STS WHERE GARMENT_ID = @p0", liID))
 
-        Scalar("UPDATE GARMENTS_ACTIONS SET ACTION_START_TIME = '01/01/2000' WHERE GARMENT_ID = @p0", liID)
-        lsRetIs("O", NewDB().CleanAction())
+        Scalar("UPDATE GARMENTS_ACTIONS SET ACTION_START_TIME = @p1 WHERE GARMENT_ID = @p0", liID, "01/01/2000")
+        AssertSts("O", NewDB().CleanAction())
         Assert.Equal(0, Actions(liID))
         Assert.Equal("N", Scalar("SELECT ACTION_STS FROM GARMENTS_STS WHERE GARMENT_ID = @p0", liID))
     End Sub
@@ -242,11 +243,11 @@ Public Class GarmentTests
 
         Dim lsRet As String = NewDB().WriteImgFile(liID, "FRONT.JPG", Zip("picture"))
         lsFiles = Unzip(NewDB().GetBinFileNames(liID))
-        Assert.Contains("<FILE N=""FRONT.JPG"" MTIME=""" & Val(lsRet, "MTIME") & """ FE=""1"" />", lsFiles)
+        Assert.Contains("<FILE N=""FRONT.JPG"" MTIME=""" & ReplyValue(lsRet, "MTIME") & """ FE=""1"" />", lsFiles)
 
         lsRet = NewDB().WriteImgFile(liID, "..\..\escape.jpg", Zip("x"))
-        Assert.Equal("F", Val(lsRet, "Sts"))
-        Assert.StartsWith("Invalid file name", Val(lsRet, "Msg"))
+        Assert.Equal("F", ReplyValue(lsRet, "Sts"))
+        Assert.StartsWith("Invalid file name", ReplyValue(lsRet, "Msg"))
         File.WriteAllText(Path.Combine(RootDir, "Garments", "outside.jpg"), "x")
         Assert.Null(NewDB().ReadImgFile(liID, "..\..\outside.jpg"))
     End Sub

@@ -10,21 +10,36 @@ Imports Xunit
 ' garment files and logs; and reading the replies as a caller does.
 Public Module TestEnv
 
-    Public ReadOnly RootDir As String = SetUp()
+    Private m_sRootDir As String
+
+    Public ReadOnly Property RootDir() As String
+        Get
+            SetUpOnce()
+            Return m_sRootDir
+        End Get
+    End Property
+
+    ' Points the settings file at a new folder under the temporary directory for garment files
+    ' and logs, before the first DLGarment is made; the folder is removed when the run ends
+    Private Sub SetUpOnce()
+        If m_sRootDir IsNot Nothing Then Return
+        m_sRootDir = Path.Combine(Path.GetTempPath(), "vsdd-tests-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(m_sRootDir)
+        SetIni("Files", "RootDir", m_sRootDir)
+        SetIni("Files", "LogDir", m_sRootDir)
+        AddHandler AppDomain.CurrentDomain.DomainUnload, AddressOf RemoveRootDir
+        AddHandler AppDomain.CurrentDomain.ProcessExit, AddressOf RemoveRootDir
+    End Sub
+
+    Private Sub RemoveRootDir(ByVal sender As Object, ByVal e As EventArgs)
+        If Directory.Exists(m_sRootDir) Then Directory.Delete(m_sRootDir, True)
+    End Sub
 
     Public ReadOnly Property IniFile() As String
         Get
             Return Path.Combine(Path.GetDirectoryName(GetType(VSDDataLayer.DLGarment).Assembly.Location), "VSDDLIni.bwx")
         End Get
     End Property
-
-    Private Function SetUp() As String
-        Dim lsDir As String = Path.Combine(Path.GetTempPath(), "vsdd-tests-" & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(lsDir)
-        SetIni("Files", "RootDir", lsDir)
-        SetIni("Files", "LogDir", lsDir)
-        Return lsDir
-    End Function
 
     Public Sub SetIni(ByVal asSection As String, ByVal asKey As String, ByVal asValue As String)
         Dim loGen As New Gen
@@ -35,9 +50,7 @@ Public Module TestEnv
     End Sub
 
     Public Function NewDL() As VSDDataLayer.DLGarment
-        If RootDir Is Nothing Then
-            Throw New InvalidOperationException()
-        End If
+        SetUpOnce()
         Return New VSDDataLayer.DLGarment()
     End Function
 
@@ -46,14 +59,14 @@ Public Module TestEnv
     ' The data layer on the stand-in's database, set up once by InitDBAndSrv (catalog 1)
     Public Function NewDB() As VSDDataLayer.DLGarment
         If Not m_bDBReady Then
-            Assert.Equal("O", Val(NewDL().InitDBAndSrv(1, "Catalogue"), "Sts"))
+            Assert.Equal("O", ReplyValue(NewDL().InitDBAndSrv(1, "Catalogue"), "Sts"))
             m_bDBReady = True
         End If
         Return NewDL()
     End Function
 
     ' The value V of the Atr named asName in the section or object asSection
-    Public Function Val(ByVal asXml As String, ByVal asName As String, Optional ByVal asSection As String = "RetVal") As String
+    Public Function ReplyValue(ByVal asXml As String, ByVal asName As String, Optional ByVal asSection As String = "RetVal") As String
         Dim loDoc As New XmlDocument
         loDoc.LoadXml(asXml)
         Dim loAtr As XmlElement = CType(loDoc.SelectSingleNode("//Obj[@N='" & asSection & "']/Atr[@N='" & asName & "']"), XmlElement)
