@@ -55,6 +55,7 @@ Public Class BwxHandler
             MoveFirstSec()
             Return ""
         Catch e As Exception
+            m_oDoc = New XmlDocument
             Return e.Message
         End Try
     End Function
@@ -105,8 +106,9 @@ Public Class BwxHandler
         End If
     End Sub
 
+    ' The root's Obj elements; none when the document did not load
     Private Function Sections() As XmlNodeList
-        Return m_oDoc.DocumentElement.SelectNodes("Obj")
+        Return m_oDoc.SelectNodes("/*/Obj")
     End Function
 
     Private Function FindSection(ByVal asSection As String) As XmlElement

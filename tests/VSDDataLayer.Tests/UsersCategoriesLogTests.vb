@@ -36,6 +36,13 @@ Public Class UsersCategoriesLogTests
         Assert.Equal("Wrong user name", ReplyValue(NewDB().GetUserID(lsName, "second-pass"), "Msg"))
     End Sub
 
+    ' User data that is not BWX reads as empty values: AddUser's own insert fails and it replies F
+    <Fact>
+    Public Sub AddUserOfDataThatIsNotBwxReplies()
+        Dim lsRet As String = NewDB().AddUser(0, "not xml")
+        Assert.Equal("F", ReplyValue(lsRet, "Sts"))
+    End Sub
+
     <Fact>
     Public Sub AddListEditAndDeleteCategories()
         Dim lsRoot As String = "c" & Guid.NewGuid().ToString("N").Substring(0, 8)
