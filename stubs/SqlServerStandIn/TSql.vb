@@ -247,7 +247,7 @@ Friend Module TSql
             End If
             If lbTable AndAlso t.IsWord("CHAR", "VARCHAR", "NVARCHAR", "TEXT", "NTEXT") Then
                 ' a character column compares and sorts as under SQL Server's default collation (PgSetup.sql)
-                sb.Append(If(t.IsWord("NTEXT"), "text", If(t.IsWord("NVARCHAR"), "varchar", t.Text)))
+                sb.Append(PgType(t))
                 If NextIs(aoToks, i, "(") Then
                     sb.Append("(" & String.Join("", TakeParens(aoToks, i).ConvertAll(Function(x) x.Text)) & ")")
                 Else
@@ -255,12 +255,6 @@ Friend Module TSql
                 End If
                 sb.Append(" COLLATE vsd_ci")
                 Continue While
-            ElseIf t.IsWord("DATETIME") Then
-                sb.Append("timestamp(3)")
-            ElseIf t.IsWord("NTEXT") Then
-                sb.Append("text")
-            ElseIf t.IsWord("NVARCHAR") Then
-                sb.Append("varchar")
             ElseIf t.IsWord("IDENTITY") AndAlso NextIs(aoToks, i, "(") Then
                 Dim loArgs As List(Of Tok) = TakeParens(aoToks, i)
                 Dim loNums As List(Of Tok) = loArgs.FindAll(Function(a) a.Kind = TokKind.Num)
@@ -303,12 +297,20 @@ Friend Module TSql
             ElseIf t.Kind = TokKind.Space Then
                 sb.Append(" ")
             Else
-                sb.Append(t.Text)
+                sb.Append(PgType(t))
             End If
             i += 1
         End While
         st.Sql = sb.ToString()
         Return st
+    End Function
+
+    ' PostgreSQL's name of a T-SQL type that it lacks; any other token as written
+    Private Function PgType(ByVal t As Tok) As String
+        If t.IsWord("DATETIME") Then Return "timestamp(3)"
+        If t.IsWord("NTEXT") Then Return "text"
+        If t.IsWord("NVARCHAR") Then Return "varchar"
+        Return t.Text
     End Function
 
     ' $n for a parameter, the same n each time the statement names it
@@ -387,8 +389,7 @@ Friend Module TSql
                     lsPath = "'@" & lsName & "'"
                     loType = loCol.GetRange(1, loCol.Count - 1)
                 End If
-                Dim lsType As String = String.Join("", loType.ConvertAll(Function(x) x.Text)).ToLowerInvariant()
-                lsType = lsType.Replace("ntext", "text").Replace("nvarchar", "varchar").Replace("datetime", "timestamp(3)")
+                Dim lsType As String = String.Join("", loType.ConvertAll(AddressOf PgType))
                 If sb.Length > 0 Then sb.Append(", ")
                 sb.Append(lsName & " " & lsType & " PATH " & lsPath)
                 loCol = New List(Of Tok)
