@@ -29,6 +29,7 @@ Public Class DLGarment
 
     Private m_sDBName As String
     Private m_sConnStr As String
+    Private m_sAdminPass As String
 
     Protected m_bInitialized As Boolean
 
@@ -97,6 +98,7 @@ Public Class DLGarment
             Dim lsUser As String = m_Gen.GetIniStrValue("DataBase", "User")
             Dim lsPass As String = m_Gen.GetIniStrValue_Enc("DataBase", "Pass")
             Dim lsOdbc As String = m_Gen.GetIniStrValue("DataBase", "TrustConn")
+            m_sAdminPass = m_Gen.GetIniStrValue_Enc("DataBase", "AdminPass")
 
             If lsUser.Length = 0 Then
                 lsOdbc = "SSPI"
@@ -3082,7 +3084,7 @@ SKIP_LOCK:
             bxh.InsertObject(CStr(lRow.Item("N")))
             bxh.InsertObjAttr("ID", CStr(lRow.Item("UID")), "I")
             bxh.InsertObjAttr("FName", CStr(IIf(lRow.Item("FNAME") Is System.DBNull.Value, "", lRow.Item("FNAME"))), "S")
-            bxh.InsertObjAttr("Pass", Trim(loCrypt.Decrypt(CStr(lRow.Item("PASS")))), "S")
+            bxh.InsertObjAttr("Pass", If(aiUserID = -1, "", Trim(loCrypt.Decrypt(CStr(lRow.Item("PASS"))))), "S")
             bxh.InsertObjAttr("Type", CStr(lRow.Item("TYPE")), "I")
         Next
 
@@ -3331,7 +3333,7 @@ SKIP_LOCK:
                 Dim loCrypt As New Encryptor
 
                 m_oCmdInsAdmin.Transaction = loTrans
-                m_oCmdInsAdmin.Parameters("@Pass").Value = loCrypt.Encrypt("1234")
+                m_oCmdInsAdmin.Parameters("@Pass").Value = loCrypt.Encrypt(m_sAdminPass)
 
                 m_oCmdInsAdmin.ExecuteNonQuery()
                 loVal = "Y"

@@ -6,16 +6,18 @@ Imports Xunit
 Public Class DBSetUpTests
 
     ' On a new database and with no Catalog in the settings file: InitDBAndSrv writes the catalog
-    ' into both
+    ' into both, and gives the Admin user the settings' AdminPass
     <Fact>
     Public Sub InitDBAndSrvSetsUpANewDatabaseOnce()
         Dim loGen As New Gen
         loGen.OpenIniFile(IniFile)
         Dim lsDB As String = loGen.GetIniStrValue("DataBase", "DB")
         Dim lsCatalog As String = loGen.GetIniStrValue("DataBase", "Catalog")
+        Dim lsAdminPass As String = loGen.GetIniStrValue("DataBase", "AdminPass")
         Dim lsNewDB As String = "VSDDInit" & DateTime.Now.Ticks
         SetIni("DataBase", "DB", lsNewDB)
         SetIni("DataBase", "Catalog", "")
+        SetIni("DataBase", "AdminPass", New Encryptor().Encrypt("first-admin"))
         Try
             Dim lsRet As String = NewDL().InitDBAndSrv(3, "Main catalogue")
             Assert.Equal("O", ReplyValue(lsRet, "Sts"))
@@ -26,7 +28,7 @@ Public Class DBSetUpTests
             Assert.Equal("3", loGen.GetIniStrValue("DataBase", "Catalog"))
             Assert.Equal("3", Scalar("SELECT PARAM_VALUE FROM PARAM_VALUES WHERE PARAM_CODE = @p0", "CATALOG"))
 
-            Assert.Equal("0", ReplyValue(NewDL().GetUserID("Admin", "1234"), "UserID"))
+            Assert.Equal("0", ReplyValue(NewDL().GetUserID("Admin", "first-admin"), "UserID"))
             Dim lsCats As String = Unzip(NewDL().GetCategoriesList(0, 3, -1))
             Assert.Equal("0", ReplyValue(lsCats, "ID", "Main catalogue"))
             Assert.Equal("1", ReplyValue(lsCats, "Count"))
@@ -38,6 +40,7 @@ Public Class DBSetUpTests
         Finally
             SetIni("DataBase", "DB", lsDB)
             SetIni("DataBase", "Catalog", lsCatalog)
+            SetIni("DataBase", "AdminPass", lsAdminPass)
             SqlConnection.ClearAllPools()
             Scalar("DROP DATABASE " & lsNewDB)
         End Try

@@ -26,7 +26,9 @@ Public Class UsersCategoriesLogTests
         Assert.Equal("1", ReplyValue(lsList, "Count"))
         Assert.Equal("first-pass", ReplyValue(lsList, "Pass", lsName))
         Assert.Equal("Full " & lsName, ReplyValue(lsList, "FName", lsName))
-        Assert.Equal("0", ReplyValue(Unzip(NewDB().GetUsersList(-1)), "ID", "Admin"))
+        lsList = Unzip(NewDB().GetUsersList(-1))
+        Assert.Equal("0", ReplyValue(lsList, "ID", "Admin"))
+        Assert.Equal("", ReplyValue(lsList, "Pass", lsName))
 
         Assert.Equal("O", ReplyValue(NewDB().EditUser(0, UserBwx(lsName, "second-pass", lsID)), "Sts"))
         Assert.Equal("O", ReplyValue(NewDB().GetUserID(lsName, "second-pass"), "Sts"))
