@@ -538,7 +538,7 @@ Public Class DLGarment
                     "WHEN NOT EXISTS (SELECT 1 FROM GARMENTS GG " & _
                         "                 WHERE GG.GARMENT_ID = @OldID) " & _
                     "THEN 'CAN_USE_ID'" & vbTab & _
-                    "END"
+                    "ELSE 'GET_NEW_ID' END"
 
         aoCmdCheckGarment = New SqlCommand(lsSQL, m_oCn)
 

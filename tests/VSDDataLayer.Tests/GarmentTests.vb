@@ -111,6 +111,12 @@ Public Class GarmentTests
             Assert.NotEqual(liOld, liNew)
             Assert.Equal("O", ReplyValue(NewDB().CheckLockStsAndSetAction(0, liNew, PC, PROC), "Sts"))
         Next
+
+        ' the old id taken by a garment that has no old name: a new id
+        Dim liTaken As Integer = NewID()
+        lsRet = NewDB().DBConvInsGarment(0, PC, PROC, liTaken, 1, 0, "Taken coat", 0)
+        Assert.Equal("N", ReplyValue(lsRet, "GarSts"))
+        Assert.NotEqual(CStr(liTaken), ReplyValue(lsRet, "IDinDB"))
     End Sub
 
     <Fact>
