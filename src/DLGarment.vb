@@ -1054,6 +1054,7 @@ Public Class DLGarment
                 loTrans.Rollback()
             End If
 
+            m_oCn.Close()
             m_oCn = Nothing
 
             WriteDBLogLine(eFuncNames.GetGarment, leException.Message)
@@ -1067,9 +1068,10 @@ Public Class DLGarment
             Return VSDShared.Zip(lsGarSts, m_Gen)
 
         Catch e As Exception
-            If Not loTrans.Connection Is Nothing Then
+            If Not loTrans Is Nothing AndAlso Not loTrans.Connection Is Nothing Then
                 loTrans.Rollback()
             End If
+            m_oCn.Close()
             m_oCn = Nothing
 
             WriteDBLogLine(eFuncNames.SetAction, "ERROR: " & VSDShared.GetMsg(e))
@@ -1103,6 +1105,7 @@ Public Class DLGarment
                 loTrans.Commit()
 
                 lsGarSts = GetRetVal("W", "L", "", "W")
+                m_oCn.Close()
                 Return VSDShared.Zip(lsGarSts, m_Gen)
 
             Catch e As Exception
@@ -1113,6 +1116,7 @@ Public Class DLGarment
 
                 WriteDBLogLine(eFuncNames.GetGarment, "ERROR While checking lock: " & VSDShared.GetMsg(e))
                 lsGarSts = VSDShared.GetFailRetVal(VSDShared.GetMsg(e))
+                m_oCn.Close()
                 Return VSDShared.Zip(lsGarSts, m_Gen)
 
             End Try
@@ -1140,6 +1144,7 @@ SKIP_LOCK:
 
                 WriteDBLogLine(eFuncNames.GetGarment, "ERROR In lock garment. " & VSDShared.GetMsg(e))
                 lsRet = VSDShared.GetFailRetVal(VSDShared.GetMsg(e))
+                m_oCn.Close()
                 Return VSDShared.Zip(lsRet, m_Gen)
 
             End Try
@@ -1183,9 +1188,12 @@ SKIP_LOCK:
             m_CheckTimeCmd.Connection.Open()
             loRowsReader = m_CheckTimeCmd.ExecuteReader()
             If Not loRowsReader.HasRows Then
+                loRowsReader.Close()
+                m_CheckTimeCmd.Connection.Close()
                 WriteDBLogLine(eFuncNames.GetGarment, "Check Time returned no answer.")
                 _SetAction("N", aiGarmentID, aiUserID, asMachineName, aiProcessID, loTrans, lsStsOnEntrance)
                 lsRet = VSDShared.GetFailRetVal("Check Time returned no answer.", 0)
+                m_oCn.Close()
                 Return VSDShared.Zip(lsRet, m_Gen)
             End If
 
@@ -1202,6 +1210,7 @@ SKIP_LOCK:
                 WriteDBLogLine(eFuncNames.GetGarment, "Can't view garment. Garment is currently locked by another user on current station.")
                 _SetAction("N", aiGarmentID, aiUserID, asMachineName, aiProcessID, loTrans, lsStsOnEntrance)
                 lsRet = VSDShared.GetFailRetVal("Can't view garment. Garment is currently locked by another user on current station", 0, "D")
+                m_oCn.Close()
                 Return VSDShared.Zip(lsRet, m_Gen)
             End If
 
@@ -1222,6 +1231,7 @@ SKIP_LOCK:
 
                 _SetAction("N", aiGarmentID, aiUserID, asMachineName, aiProcessID, loTrans, lsStsOnEntrance)
                 lsGarSts = GetRetVal(lsGarSts.Substring(0, 1), "L", "", lsGarSrc)
+                m_oCn.Close()
                 Return VSDShared.Zip(lsGarSts, m_Gen)
             End If
 
@@ -1229,6 +1239,7 @@ SKIP_LOCK:
             WriteDBLogLine(eFuncNames.GetGarment, "ERROR In Check Time. " & VSDShared.GetMsg(e))
             _SetAction("N", aiGarmentID, aiUserID, asMachineName, aiProcessID, loTrans, lsStsOnEntrance)
             lsGarSts = VSDShared.GetFailRetVal(VSDShared.GetMsg(e))
+            m_oCn.Close()
             Return VSDShared.Zip(lsGarSts, m_Gen)
 
         End Try
@@ -1254,6 +1265,7 @@ SKIP_LOCK:
             WriteDBLogLine(eFuncNames.GetGarment, "ERROR In Getting garment data. " & VSDShared.GetMsg(e))
             _SetAction("N", aiGarmentID, aiUserID, asMachineName, aiProcessID, loTrans, lsStsOnEntrance)
             lsGarSts = VSDShared.GetFailRetVal(VSDShared.GetMsg(e))
+            m_oCn.Close()
             Return VSDShared.Zip(lsGarSts, m_Gen)
         End Try
 
@@ -1309,6 +1321,7 @@ SKIP_LOCK:
 
         lsRet = GetRetVal(lsGarSts.Substring(0, 1), "D", lsGTMS, lsGarSrc) & sw.ToString()
 
+        m_oCn.Close()
         Return VSDShared.Zip(lsRet, m_Gen)
 
     End Function
@@ -2871,8 +2884,6 @@ SKIP_LOCK:
 
         Dim loCn As New SqlConnection(m_sConnStr)
 
-        loCn.Open()
-
         Dim lsSQL As String
 
         lsSQL = "INSERT INTO DL_LOG(LINE_TIME, FUNC_ID, MSG, MSG_TYPE) " & _
@@ -2884,6 +2895,7 @@ SKIP_LOCK:
         loCmd.Parameters("@Msg").Value = asMsg
 
         Try
+            loCn.Open()
             loCmd.ExecuteNonQuery()
 
         Catch e As Exception
@@ -3662,15 +3674,17 @@ SKIP_LOCK:
                 loTrans.Rollback()
             End If
 
+            m_oCn.Close()
             m_oCn = Nothing
             WriteDBLogLine(eFuncNames.SetAction, "ERROR: " & eE.Message)
             Return VSDShared.GetStsRetVal(eE.Message, lsSts)
         Catch e As Exception
 
-            If Not loTrans.Connection Is Nothing Then
+            If Not loTrans Is Nothing AndAlso Not loTrans.Connection Is Nothing Then
                 loTrans.Rollback()
             End If
 
+            m_oCn.Close()
             m_oCn = Nothing
             WriteDBLogLine(eFuncNames.SetAction, "ERROR: " & VSDShared.GetMsg(e))
             Return VSDShared.GetStsRetVal(VSDShared.GetMsg(e), lsSts)

@@ -1,5 +1,6 @@
 Imports System.IO
 Imports System.Xml
+Imports VSDCommon
 Imports Xunit
 
 ' Garments against the SQL Server stand-in, in the order a caller follows
@@ -188,6 +189,47 @@ Public Class GarmentTests
         Assert.Equal("D", ReplyValue(lsRet, "Sts"))
         Assert.StartsWith("Can't view garment", ReplyValue(lsRet, "Msg"))
         Assert.Equal("W", ReplyValue(Load(1, liID, 0, "PC3", False, lsGarment), "Sts"))
+    End Sub
+
+    ' The data layer with its connection in view
+    Private Class DLInView
+        Inherits VSDDataLayer.DLGarment
+        Public ReadOnly Property ConnState() As ConnectionState
+            Get
+                Return m_oCn.State
+            End Get
+        End Property
+    End Class
+
+    ' GetGarment closes its connection, whether it sends the garment or tells the station to use its own copy
+    <Fact>
+    Public Sub GetGarmentClosesItsConnection()
+        Dim liCat As Integer
+        Dim liID As Integer = SavedGarment("Brown belt", liCat)
+        NewDB()
+        For Each lsSrc As String In {"D", "L"}
+            Dim loDL As New DLInView
+            Dim lsRet As String = Unzip(loDL.GetGarment(1, liID, 0, "PC4", PROC, False))
+            Assert.Contains("<Atr N=""Src"" V=""" & lsSrc & """", lsRet)
+            Assert.Equal(ConnectionState.Closed, loDL.ConnState)
+        Next
+    End Sub
+
+    ' A database that refuses the login: GetGarment and SetAction reply with the error
+    <Fact>
+    Public Sub GetGarmentAndSetActionReplyWhenTheLoginFails()
+        Dim liCat As Integer
+        Dim liID As Integer = SavedGarment("Black tie", liCat)
+        Dim loGen As New Gen
+        loGen.OpenIniFile(IniFile)
+        Dim lsUser As String = loGen.GetIniStrValue("DataBase", "User")
+        SetIni("DataBase", "User", "nobody")
+        Try
+            Assert.StartsWith("Login failed", ReplyValue(Unzip(NewDL().GetGarment(0, liID, 0, PC, PROC, True)), "Msg"))
+            Assert.StartsWith("Login failed", ReplyValue(NewDL().SetAction("N", liID, 0, PC, PROC), "Msg"))
+        Finally
+            SetIni("DataBase", "User", lsUser)
+        End Try
     End Sub
 
     <Fact>
