@@ -1823,8 +1823,8 @@ SKIP_LOCK:
         m_oCn = New SqlConnection(m_sConnStr)
 
         lsCheckSql = "SELECT CATEGORY_ID FROM CATEGORIES WHERE CATALOG_ID = @Catalog" & _
-                     "   AND CATEGORY_PARENT_ID =" & _
-                     "        (SELECT CATEGORY_PARENT_ID" & _
+                     "   AND COALESCE(CATEGORY_PARENT_ID, -1) =" & _
+                     "        (SELECT COALESCE(CATEGORY_PARENT_ID, -1)" & _
                      "        FROM CATEGORIES" & _
                      "       WHERE CATALOG_ID = @Catalog" & _
                      "         AND CATEGORY_ID = @CategoryID)" & _
@@ -1928,9 +1928,11 @@ SKIP_LOCK:
             m_oCn.Open()
 
             If loCmd.ExecuteNonQuery() < 1 Then
+                m_oCn.Close()
                 Return VSDShared.GetFailRetVal("Category cannot be deleted because it has child categories or garments.", 0, "D")
             End If
 
+            m_oCn.Close()
             Return VSDShared.GetStsRetVal("", "O")
         Catch e As Exception
             m_oCn = Nothing
@@ -2316,7 +2318,7 @@ SKIP_LOCK:
                     loTrans.Rollback()
                 End If
                 WriteDBLogLine(aiFuncID, "ERROR while loading garment XML: " & VSDShared.GetMsg(e))
-                Return VSDShared.GetFailRetVal(VSDShared.GetMsg(e))
+                Throw
 
             End Try
 
@@ -2363,6 +2365,7 @@ SKIP_LOCK:
             loTrans = Nothing
             _SetAction("N", aiGarmentID, aiUserID, asMachineName, aiProcessID, loTrans, lsRet)
 
+            m_oCn.Close()
             m_oCn = Nothing
             Return VSDShared.GetFailRetVal(lsTmp)
 
@@ -2670,6 +2673,7 @@ SKIP_LOCK:
                 Dim loVal As Object = m_oCmdCheckLock.ExecuteScalar()
 
                 If loVal Is Nothing Then
+                    m_oCn.Close()
                     m_oCn = Nothing
                     WriteDBLogLine(eFuncNames.UnlockGarment, "Unlock was denied. Garment is not locked by user '" & aiUserID & "' on '" & asMachineName & "' machine.")
                     Return VSDShared.GetFailRetVal("Unlock was denied. Garment is not locked by user '" & aiUserID & "' on '" & asMachineName & "' machine.", 1)
@@ -2683,6 +2687,7 @@ SKIP_LOCK:
 
         Catch e As Exception
 
+            m_oCn.Close()
             WriteDBLogLine(eFuncNames.UnlockGarment, "ERROR In Unlock garment: " & VSDShared.GetMsg(e))
             Return VSDShared.GetFailRetVal("ERROR In Unlock garment: " & VSDShared.GetMsg(e))
         End Try
@@ -3444,6 +3449,7 @@ SKIP_LOCK:
 
                             If liVal < 1 Then
                                 loTrans.Rollback()
+                                m_oCn.Close()
 
                                 Return VSDShared.GetFailRetVal("Garment is currently locked.", 0, "D")
                             End If

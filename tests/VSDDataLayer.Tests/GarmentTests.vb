@@ -142,7 +142,7 @@ Public Class GarmentTests
 
         Assert.Equal("O", ReplyValue(NewDB().CheckLockStsAndSetAction(0, liID, PC, PROC), "Sts"))
         Assert.Equal("F", ReplyValue(NewDB().SaveGarment(0, PC, PROC, liID, Zip("<BW_XML><Obj"), True), "Sts"))
-        Assert.Equal("O", ReplyValue(NewDB().SetAction("N", liID, 0, PC, PROC), "Sts"))
+        Assert.Equal(0, Actions(liID))
 
         Assert.Equal("O", ReplyValue(NewDB().CheckLockStsAndSetAction(0, liID, PC, PROC), "Sts"))
         Assert.Equal("O", ReplyValue(NewDB().SaveGarment(0, PC, PROC, liID, Zip(GarmentXml("Red shirt", "red")), True), "Sts"))
