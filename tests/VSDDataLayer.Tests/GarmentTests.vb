@@ -206,7 +206,6 @@ Public Class GarmentTests
     Public Sub GetGarmentClosesItsConnection()
         Dim liCat As Integer
         Dim liID As Integer = SavedGarment("Brown belt", liCat)
-        NewDB()
         For Each lsSrc As String In {"D", "L"}
             Dim loDL As New DLInView
             Dim lsRet As String = Unzip(loDL.GetGarment(1, liID, 0, "PC4", PROC, False))
@@ -218,15 +217,13 @@ Public Class GarmentTests
     ' A database that refuses the login: GetGarment and SetAction reply with the error
     <Fact>
     Public Sub GetGarmentAndSetActionReplyWhenTheLoginFails()
-        Dim liCat As Integer
-        Dim liID As Integer = SavedGarment("Black tie", liCat)
         Dim loGen As New Gen
         loGen.OpenIniFile(IniFile)
         Dim lsUser As String = loGen.GetIniStrValue("DataBase", "User")
         SetIni("DataBase", "User", "nobody")
         Try
-            Assert.StartsWith("Login failed", ReplyValue(Unzip(NewDL().GetGarment(0, liID, 0, PC, PROC, True)), "Msg"))
-            Assert.StartsWith("Login failed", ReplyValue(NewDL().SetAction("N", liID, 0, PC, PROC), "Msg"))
+            Assert.StartsWith("Login failed", ReplyValue(Unzip(NewDL().GetGarment(0, 1, 0, PC, PROC, True)), "Msg"))
+            Assert.StartsWith("Login failed", ReplyValue(NewDL().SetAction("N", 1, 0, PC, PROC), "Msg"))
         Finally
             SetIni("DataBase", "User", lsUser)
         End Try
