@@ -2005,7 +2005,7 @@ SKIP_LOCK:
             Return VSDShared.GetFailRetVal(ve.Message)
         Catch e As Exception
 
-            If Not loTrans.Connection Is Nothing Then
+            If Not loTrans Is Nothing AndAlso Not loTrans.Connection Is Nothing Then
                 loTrans.Rollback()
             End If
 
@@ -2089,7 +2089,7 @@ SKIP_LOCK:
             Return VSDShared.GetFailRetVal(ve.Message)
         Catch e As Exception
 
-            If Not loTrans.Connection Is Nothing Then
+            If Not loTrans Is Nothing AndAlso Not loTrans.Connection Is Nothing Then
                 loTrans.Rollback()
             End If
 
@@ -2850,7 +2850,7 @@ SKIP_LOCK:
 
         Catch e As Exception
 
-            If Not loTrans.Connection Is Nothing Then
+            If Not loTrans Is Nothing AndAlso Not loTrans.Connection Is Nothing Then
                 loTrans.Rollback()
             End If
 
@@ -3521,7 +3521,7 @@ SKIP_LOCK:
             WriteDBLogLine(eFuncNames.DBConvInsGarment, "ERROR: " & e.Message)
             Return VSDShared.GetFailRetVal(e.Message)
         Catch e As Exception
-            If Not loTrans.Connection Is Nothing Then
+            If Not loTrans Is Nothing AndAlso Not loTrans.Connection Is Nothing Then
                 loTrans.Rollback()
             End If
 

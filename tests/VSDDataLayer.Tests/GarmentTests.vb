@@ -214,9 +214,9 @@ Public Class GarmentTests
         Next
     End Sub
 
-    ' A database that refuses the login: GetGarment and SetAction reply with the error
+    ' A database that refuses the login: the jobs that open a transaction reply with the error
     <Fact>
-    Public Sub GetGarmentAndSetActionReplyWhenTheLoginFails()
+    Public Sub GarmentJobsReplyWhenTheLoginFails()
         Dim loGen As New Gen
         loGen.OpenIniFile(IniFile)
         Dim lsUser As String = loGen.GetIniStrValue("DataBase", "User")
@@ -224,6 +224,10 @@ Public Class GarmentTests
         Try
             Assert.StartsWith("Login failed", ReplyValue(Unzip(NewDL().GetGarment(0, 1, 0, PC, PROC, True)), "Msg"))
             Assert.StartsWith("Login failed", ReplyValue(NewDL().SetAction("N", 1, 0, PC, PROC), "Msg"))
+            Assert.StartsWith("Login failed", ReplyValue(NewDL().GetNewGarmentID(0, PC, PROC), "Msg"))
+            Assert.StartsWith("Login failed", ReplyValue(NewDL().GetNewGarmentIDExt(0, 9, 1, PC, PROC), "Msg"))
+            Assert.StartsWith("Login failed", ReplyValue(NewDL().DelGarment(0, 1, PC, PROC), "Msg"))
+            Assert.StartsWith("Login failed", ReplyValue(NewDL().DBConvInsGarment(0, PC, PROC, 1, 1, 0, "Old coat", 0), "Msg"))
         Finally
             SetIni("DataBase", "User", lsUser)
         End Try
