@@ -97,11 +97,11 @@ Public Class DLGarment
             Dim lsDB As String = m_Gen.GetIniStrValue("DataBase", "DB")
             Dim lsUser As String = m_Gen.GetIniStrValue("DataBase", "User")
             Dim lsPass As String = m_Gen.GetIniStrValue_Enc("DataBase", "Pass")
-            Dim lsOdbc As String = m_Gen.GetIniStrValue("DataBase", "TrustConn")
+            Dim lsTrustConn As String = m_Gen.GetIniStrValue("DataBase", "TrustConn")
             m_sAdminPass = m_Gen.GetIniStrValue_Enc("DataBase", "AdminPass")
 
             If lsUser.Length = 0 Then
-                lsOdbc = "SSPI"
+                lsTrustConn = "SSPI"
             End If
 
             m_sDBName = lsServer & "." & lsDB
@@ -113,8 +113,8 @@ Public Class DLGarment
                 m_sConnStr &= ";User=" & lsUser & ";Password=" & lsPass
             End If
 
-            If lsOdbc.Length <> 0 Then
-                m_sConnStr &= ";Integrated Security=" & lsOdbc
+            If lsTrustConn.Length <> 0 Then
+                m_sConnStr &= ";Integrated Security=" & lsTrustConn
             End If
 
             m_sRootDir = m_Gen.GetIniStrValue("Files", "RootDir")
@@ -1035,7 +1035,6 @@ Public Class DLGarment
 
         Dim lbReadSts, lbOpenLock, lbNewer As Boolean
         Dim loRowsReader As SqlDataReader
-        Dim leException As VSDException
 
         '------------------------------
 
@@ -1047,7 +1046,7 @@ Public Class DLGarment
 
             _SetAction("R", aiGarmentID, aiUserID, asMachineName, aiProcessID, loTrans, lsStsOnEntrance)
 
-        Catch leException
+        Catch leException As VSDException
 
             If Not loTrans.Connection Is Nothing Then
 
@@ -1356,30 +1355,30 @@ SKIP_LOCK:
                     " SELECT @GarmentID,@MachineName,@UserID,@Sts,@Time" & _
                     " WHERE NOT EXISTS (SELECT 1 FROM GARMENTS_USE WHERE GARMENT_ID = @GarmentID AND MACHINE_NAME = @MachineName)"
 
-        Dim aCmdSetGarLocalUse As SqlCommand
+        Dim loCmdSetGarLocalUse As SqlCommand
 
-        aCmdSetGarLocalUse = New SqlCommand(lsSQL, m_oCn)
+        loCmdSetGarLocalUse = New SqlCommand(lsSQL, m_oCn)
 
-        aCmdSetGarLocalUse.Parameters.Add("@Sts", SqlDbType.Char, 1)
-        aCmdSetGarLocalUse.Parameters.Add("@UserID", SqlDbType.Int, 4)
-        aCmdSetGarLocalUse.Parameters.Add("@Time", SqlDbType.VarChar)
-        aCmdSetGarLocalUse.Parameters.Add("@GarmentID", SqlDbType.Int, 4)
-        aCmdSetGarLocalUse.Parameters.Add("@MachineName", SqlDbType.VarChar, 256)
+        loCmdSetGarLocalUse.Parameters.Add("@Sts", SqlDbType.Char, 1)
+        loCmdSetGarLocalUse.Parameters.Add("@UserID", SqlDbType.Int, 4)
+        loCmdSetGarLocalUse.Parameters.Add("@Time", SqlDbType.VarChar)
+        loCmdSetGarLocalUse.Parameters.Add("@GarmentID", SqlDbType.Int, 4)
+        loCmdSetGarLocalUse.Parameters.Add("@MachineName", SqlDbType.VarChar, 256)
 
-        aCmdSetGarLocalUse.Parameters("@Sts").Value = asGarmentSts
-        aCmdSetGarLocalUse.Parameters("@UserID").Value = aiUserID
-        aCmdSetGarLocalUse.Parameters("@Time").Value = asLastTime
-        aCmdSetGarLocalUse.Parameters("@GarmentID").Value = aiGarmentID
-        aCmdSetGarLocalUse.Parameters("@MachineName").Value = asMachineName
+        loCmdSetGarLocalUse.Parameters("@Sts").Value = asGarmentSts
+        loCmdSetGarLocalUse.Parameters("@UserID").Value = aiUserID
+        loCmdSetGarLocalUse.Parameters("@Time").Value = asLastTime
+        loCmdSetGarLocalUse.Parameters("@GarmentID").Value = aiGarmentID
+        loCmdSetGarLocalUse.Parameters("@MachineName").Value = asMachineName
 
         '----------------------------------------
 
 
         If Not aTrans Is Nothing Then
-            aCmdSetGarLocalUse.Transaction = aTrans
+            loCmdSetGarLocalUse.Transaction = aTrans
         End If
 
-        aCmdSetGarLocalUse.ExecuteNonQuery()
+        loCmdSetGarLocalUse.ExecuteNonQuery()
 
         Return "OK"
 
@@ -1467,8 +1466,8 @@ SKIP_LOCK:
 
             Return VSDShared.Zip(lsRet, m_Gen)
 
-        Catch e2 As Exception
-            lsRet = "FAIL: " & VSDShared.GetMsg(e2)
+        Catch e As Exception
+            lsRet = "FAIL: " & VSDShared.GetMsg(e)
             Return VSDShared.Zip(lsRet, m_Gen)
         End Try
 
@@ -3675,15 +3674,15 @@ SKIP_LOCK:
 
             m_oCn.Close()
 
-        Catch eE As VSDException
+        Catch ve As VSDException
             If Not loTrans.Connection Is Nothing Then
                 loTrans.Rollback()
             End If
 
             m_oCn.Close()
             m_oCn = Nothing
-            WriteDBLogLine(eFuncNames.SetAction, "ERROR: " & eE.Message)
-            Return VSDShared.GetStsRetVal(eE.Message, lsSts)
+            WriteDBLogLine(eFuncNames.SetAction, "ERROR: " & ve.Message)
+            Return VSDShared.GetStsRetVal(ve.Message, lsSts)
         Catch e As Exception
 
             If Not loTrans Is Nothing AndAlso Not loTrans.Connection Is Nothing Then
