@@ -210,9 +210,9 @@ Public Class DLGarment
         aCmdGetGarmentAction.Parameters.Add("@GarmentID", SqlDbType.Int, 4)
         '----------------------------------
 
-        Dim lsPart1, lsWhere, lsPart2 As String
+        Dim lsUpdateSts, lsWhere As String
 
-        lsPart1 = "UPDATE GARMENTS_STS " & _
+        lsUpdateSts = "UPDATE GARMENTS_STS " & _
                     "SET ACTION_STS = @ActionID " & _
                     "WHERE GARMENT_ID = @GarmentID"
 
@@ -222,13 +222,11 @@ Public Class DLGarment
                     "AND PROCESS_ID = @Process"
 
         If asAction = "N" Then
-            lsSQL = lsPart1 & " AND NOT EXISTS (SELECT 1 FROM GARMENTS_ACTIONS WHERE GARMENT_ID = @GarmentID)"
+            lsSQL = lsUpdateSts & " AND NOT EXISTS (SELECT 1 FROM GARMENTS_ACTIONS WHERE GARMENT_ID = @GarmentID)"
         Else
-            lsPart2 = " INSERT INTO GARMENTS_ACTIONS(GARMENT_ID, USER_ID, MACHINE_NAME, PROCESS_ID, ACTION_ID) " & _
+            lsSQL = " INSERT INTO GARMENTS_ACTIONS(GARMENT_ID, USER_ID, MACHINE_NAME, PROCESS_ID, ACTION_ID) " & _
                        "SELECT @GarmentID, @UserID, @Machine, @Process, @ActionID " & _
-                       "WHERE NOT EXISTS (SELECT 1 FROM GARMENTS_ACTIONS" & lsWhere & ");" & lsPart1
-
-            lsSQL = lsPart2
+                       "WHERE NOT EXISTS (SELECT 1 FROM GARMENTS_ACTIONS" & lsWhere & ");" & lsUpdateSts
         End If
 
         aCmdSetAction = New SqlCommand(lsSQL, m_oCn)
@@ -2716,11 +2714,11 @@ SKIP_LOCK:
 
         If lsRet <> "" Then
 
-            Dim lsSts() As String = New String() {"Sts", "Msg", "FileErrCount", "FileOKCount"}
-            Dim lsVal() As String = New String() {"F", "ERROR loading files list. " & lsRet, CStr(0), CStr(0)}
-            Dim lsTyp() As String = New String() {"S", "S", "I", "I"}
+            Dim lsRetNames() As String = New String() {"Sts", "Msg", "FileErrCount", "FileOKCount"}
+            Dim lsRetValues() As String = New String() {"F", "ERROR loading files list. " & lsRet, "0", "0"}
+            Dim lsRetTypes() As String = New String() {"S", "S", "I", "I"}
 
-            Return VSDShared.GetRetVal(3, lsSts, lsVal, lsTyp)
+            Return VSDShared.GetRetVal(3, lsRetNames, lsRetValues, lsRetTypes)
         End If
 
         loBWXH.MoveFirstSec()
@@ -3148,8 +3146,7 @@ SKIP_LOCK:
 
         Dim lsName As String = lobwx.GetSecAttr("User", "Name")
         Dim lsFullName As String = lobwx.GetSecAttr("User", "FullName")
-        Dim loTmpPass As Object = IIf(lobwx.GetSecAttr("User", "Pass") = "", "   ", lobwx.GetSecAttr("User", "Pass"))
-        Dim lsPass As String = loCrypt.Encrypt(CType(loTmpPass, String))
+        Dim lsPass As String = loCrypt.Encrypt(CStr(IIf(lobwx.GetSecAttr("User", "Pass") = "", "   ", lobwx.GetSecAttr("User", "Pass"))))
 
         Dim lsType As String = lobwx.GetSecAttr("User", "Type")
 
@@ -3229,8 +3226,7 @@ SKIP_LOCK:
         lobwx.LoadXml(asUserData)
         Dim lsFullName As String = lobwx.GetSecAttr("User", "FullName")
 
-        Dim loTmpPass As Object = IIf(lobwx.GetSecAttr("User", "Pass") = "", "   ", lobwx.GetSecAttr("User", "Pass"))
-        Dim lsPass As String = loCrypt.Encrypt(CType(loTmpPass, String))
+        Dim lsPass As String = loCrypt.Encrypt(CStr(IIf(lobwx.GetSecAttr("User", "Pass") = "", "   ", lobwx.GetSecAttr("User", "Pass"))))
 
         Dim lsType As String = lobwx.GetSecAttr("User", "Type")
 
@@ -3317,11 +3313,8 @@ SKIP_LOCK:
         Try
             m_oCn.Open()
         Catch e As Exception
-            Dim sGetMsg As String
-            sGetMsg = "Can't Connect to DB. Connection String: " & GetLogConnStr() & ". "
-
             m_oCn = Nothing
-            Return VSDShared.GetFailRetVal(sGetMsg & VSDShared.GetMsg(e))
+            Return VSDShared.GetFailRetVal("Can't Connect to DB. Connection String: " & GetLogConnStr() & ". " & VSDShared.GetMsg(e))
         End Try
 
         Dim loTrans As SqlTransaction
