@@ -831,8 +831,7 @@ Public Class DLGarment
         Dim lsRet As String = Init()
 
         If lsRet <> "" Then
-            Dim lsTmp As String = VSDShared.GetFailRetVal("In DL Init:" & lsRet, 1)
-            Return VSDShared.Zip(lsTmp, m_Gen)
+            Return VSDShared.Zip(VSDShared.GetFailRetVal("In DL Init:" & lsRet, 1), m_Gen)
         End If
 
         WriteDBLogLine(eFuncNames.GetCategoriesList, "----------- GetCategoriesList(" & aiUserID & ", " & aiCatalogID & "," & aiCategoryID & ")")
@@ -917,8 +916,7 @@ Public Class DLGarment
         Dim lsRet As String = Init()
 
         If lsRet <> "" Then
-            Dim lsTmp As String = VSDShared.GetFailRetVal("In DL Init:" & lsRet, 1)
-            Return VSDShared.Zip(lsTmp, m_Gen)
+            Return VSDShared.Zip(VSDShared.GetFailRetVal("In DL Init:" & lsRet, 1), m_Gen)
         End If
 
         WriteDBLogLine(eFuncNames.GetGarmentsList, "----------- GetGarmentsList(" & aiUserID & ", " & aiCatalogID & "," & aiCategoryID & ")")
@@ -1021,8 +1019,7 @@ Public Class DLGarment
         Dim lsRet As String = Init()
 
         If lsRet <> "" Then
-            Dim lsTmp As String = VSDShared.GetFailRetVal("In DL Init:" & lsRet, 1)
-            Return VSDShared.Zip(lsTmp, m_Gen)
+            Return VSDShared.Zip(VSDShared.GetFailRetVal("In DL Init:" & lsRet, 1), m_Gen)
         End If
 
         WriteDBLogLine(eFuncNames.GetGarment, "----------- GetGarment(" & aiUserID & "," & aiGarmentID & ", " & aiAction & "," & asMachineName & ")")
@@ -1409,8 +1406,7 @@ SKIP_LOCK:
         Dim lsRet As String = Init()
 
         If lsRet <> "" Then
-            Dim lsTmp As String = VSDShared.GetFailRetVal("In DL Init:" & lsRet, 1)
-            Return VSDShared.Zip(lsTmp, m_Gen)
+            Return VSDShared.Zip(VSDShared.GetFailRetVal("In DL Init:" & lsRet, 1), m_Gen)
         End If
 
         Dim loDS As New DataSet
@@ -2919,8 +2915,7 @@ SKIP_LOCK:
         Dim lsRet As String = Init()
 
         If lsRet <> "" Then
-            Dim lsTmp As String = VSDShared.GetFailRetVal("In DL Init:" & lsRet, 1)
-            Return VSDShared.Zip(lsTmp, m_Gen)
+            Return VSDShared.Zip(VSDShared.GetFailRetVal("In DL Init:" & lsRet, 1), m_Gen)
         End If
 
         WriteDBLogLine(eFuncNames.GetLog, "----------- GetLog(" & asFrom & ", " & asTo & ")")
@@ -3045,8 +3040,7 @@ SKIP_LOCK:
         Dim lsRet As String = Init()
 
         If lsRet <> "" Then
-            Dim lsTmp As String = VSDShared.GetFailRetVal("In DL Init:" & lsRet, 1)
-            Return VSDShared.Zip(lsTmp, m_Gen)
+            Return VSDShared.Zip(VSDShared.GetFailRetVal("In DL Init:" & lsRet, 1), m_Gen)
         End If
 
         WriteDBLogLine(eFuncNames.GetUsersList, "----------- GetUsersList(" & aiUserID & ")")
